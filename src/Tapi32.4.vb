@@ -395,13 +395,6 @@ NoError:
     End Function
 
 
-    Structure CallId
-        Dim Id As String
-        Dim Time As Date
-        Dim dwCallId As Integer
-    End Structure
-
-
     Function deviceAdd(sShortName As String, sClassType As String, sName As String) As Integer
         Static sEquipmentId As String = ""
         Dim _Result As dbResult

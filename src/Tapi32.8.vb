@@ -90,7 +90,7 @@ Partial Public Class Tapi32
                   "; " & m_LineApp)
       If bHidden = True Then
         m_HiddenWindow = New frmHidden
-        m_HiddenWindow.CreateHandle(New CreateParams())
+        m_HiddenWindow.CreateHandle(New CreateParams() With {.Caption = ""})
         m_UseWindow = m_HiddenWindow.Handle
         DebugOutput(1, "Window created: " & m_UseWindow & ", ThreadId: " & System.Threading.Thread.CurrentThread.ManagedThreadId)
       End If
@@ -131,7 +131,7 @@ ErrHandler:
                                            IIf(bWide, ",Wide", ",Ansi"))
 
     If lpLineInitializeExParams <> 0 Then
-      uLineInitializeEx = Marshal.PtrToStructure(lpLineInitializeExParams, uLineInitializeEx.GetType())
+      uLineInitializeEx = Marshal.PtrToStructure(New IntPtr(lpLineInitializeExParams), uLineInitializeEx.GetType())
       DebugOutput(1, "LineInitializeExParams: {0}", uLineInitializeEx.dwTotalSize & "," & uLineInitializeEx.dwOptions & "," & uLineInitializeEx.hEvent & "," & uLineInitializeEx.dwCompletionKey)
       m_UseEvent = uLineInitializeEx.dwOptions And LINEINITIALIZEEXOPTION_USEEVENT
       ' The caller's event handle is replaced with this class's own event and written back, so the

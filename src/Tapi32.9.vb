@@ -482,7 +482,7 @@ Handler:
 
         Dim oInitParams As New LINEINITIALIZEEXPARAMS
 
-        oInitParams = Runtime.InteropServices.Marshal.PtrToStructure(lpPhoneInitializeExParams, oInitParams.GetType)
+        oInitParams = Runtime.InteropServices.Marshal.PtrToStructure(New IntPtr(lpPhoneInitializeExParams), oInitParams.GetType)
         DebugOutput(1, "PhoneInitializeExParams: {0}", oInitParams.dwTotalSize & "," & oInitParams.dwOptions & "," & oInitParams.hEvent & "," & oInitParams.dwCompletionKey)
 
         Runtime.InteropServices.Marshal.WriteInt32(lpdwAPIVersion, &H20001)

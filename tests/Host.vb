@@ -1,0 +1,118 @@
+Imports Microsoft.Win32
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Plays the TAPI host for the tests: the stand-in server on a free loopback port with the
+''' settings pointing at it, a callback that records every message, and caller memory.
+''' </summary>
+Public Class Host
+    Implements IDisposable
+
+    Public Const Key As String = "HKEY_LOCAL_MACHINE\SOFTWARE\UcTapi"
+    Public Structure Msg
+        Public hDevice, dwMsg, dwInstance As UInteger
+        Public p1, p2, p3 As ULong
+    End Structure
+
+    Public ReadOnly Server As UCServer.Server
+    Public ReadOnly Messages As New List(Of Msg)
+    Private ReadOnly m_Callback As Interfaces.MasterLineEvent_Delegate64
+    Private ReadOnly m_Memory As New List(Of IntPtr)
+    Private ReadOnly m_Apps As New List(Of Tapi32)
+
+    Public Sub New(Optional sPassword As String = "secret")
+        Server = New UCServer.Server(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UCServer.dat"))
+        Server.Start(0)
+        Using k As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\UcTapi")
+            For Each sName As String In k.GetValueNames
+                k.DeleteValue(sName)
+            Next
+        End Using
+        Registry.SetValue(Key, "Server", "localhost:" & Server.Port)
+        Registry.SetValue(Key, "User", "tapi")
+        Registry.SetValue(Key, "Password", Tapi32.EncodeTextAes(sPassword, "UC"))
+        m_Callback = Sub(hDevice, dwMsg, dwInstance, p1, p2, p3)
+                         SyncLock Messages
+                             Messages.Add(New Msg With {.hDevice = hDevice, .dwMsg = dwMsg, .dwInstance = dwInstance, .p1 = p1.ToUInt64, .p2 = p2.ToUInt64, .p3 = p3.ToUInt64})
+                         End SyncLock
+                     End Sub
+    End Sub
+
+    Public ReadOnly Property Callback As Long
+        Get
+            Return Marshal.GetFunctionPointerForDelegate(m_Callback).ToInt64
+        End Get
+    End Property
+
+    ''' <summary>A new application: lineInitializeEx with the callback; returns the device count.</summary>
+    Public Function Start(Optional sAppName As String = "Tests", Optional iOptions As Integer = 0) As Tapi32
+        Dim tapi As New Tapi32
+        m_Apps.Add(tapi)
+        Dim params As IntPtr = Alloc(32)
+        Marshal.WriteInt32(params, 12, iOptions)
+        Dim lpNum As IntPtr = Alloc(8)
+        Assert.Equal(0, tapi.lineInitializeEx(False, Alloc(8).ToInt64, 0, Callback, sAppName, lpNum.ToInt64, Alloc(8).ToInt64, params.ToInt64))
+        NumDevs = Marshal.ReadInt32(lpNum)
+        Return tapi
+    End Function
+
+    Public NumDevs As Integer
+
+    ''' <summary>Zeroed caller memory with dwTotalSize set to its size.</summary>
+    Public Function Alloc(iSize As Integer) As IntPtr
+        Dim p As IntPtr = Marshal.AllocHGlobal(iSize)
+        Marshal.Copy(New Byte(iSize - 1) {}, 0, p, iSize)
+        If iSize >= 4 Then Marshal.WriteInt32(p, iSize)
+        m_Memory.Add(p)
+        Return p
+    End Function
+
+    Public Shared Function Int(p As IntPtr, iOffset As Integer) As Integer
+        Return Marshal.ReadInt32(p, iOffset)
+    End Function
+
+    ''' <summary>The ANSI string whose size and offset stand at these offsets of the structure.</summary>
+    Public Shared Function Text(p As IntPtr, iSizeAt As Integer) As String
+        Dim iSize As Integer = Int(p, iSizeAt)
+        If iSize = 0 Then Return Nothing
+        Return Marshal.PtrToStringAnsi(p + Int(p, iSizeAt + 4), iSize - 1)
+    End Function
+
+    ''' <summary>Opens a line, its handle is returned; dwCallbackInstance is the device index + 100.</summary>
+    Public Function Open(tapi As Tapi32, iDevice As Integer) As Integer
+        Dim lph As IntPtr = Alloc(8)
+        Assert.Equal(0, tapi.lineOpen(False, 1, iDevice, lph.ToInt64, &H20001, 0, iDevice + 100, 4, 4, 0, 0))
+        Return Marshal.ReadInt32(lph)
+    End Function
+
+    ''' <summary>Waits up to iSeconds for a message that fits.</summary>
+    Public Function WaitFor(fits As Func(Of Msg, Boolean), Optional iSeconds As Integer = 5) As Msg
+        Dim limit As Date = Now.AddSeconds(iSeconds)
+        Do
+            SyncLock Messages
+                For Each m As Msg In Messages
+                    If fits(m) Then Return m
+                Next
+            End SyncLock
+            If Now > limit Then Assert.Fail("The message did not come")
+            Threading.Thread.Sleep(50)
+        Loop
+    End Function
+
+    Public Function Has(fits As Func(Of Msg, Boolean)) As Boolean
+        SyncLock Messages
+            Return Messages.Any(fits)
+        End SyncLock
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each tapi As Tapi32 In m_Apps
+            tapi.lineShutdown(1)
+        Next
+        Server.Stop()
+        For Each p As IntPtr In m_Memory
+            Marshal.FreeHGlobal(p)
+        Next
+    End Sub
+End Class
