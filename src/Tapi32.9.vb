@@ -475,7 +475,7 @@ Handler:
         Resume Next
     End Function
 
-    Public Function phoneInitializeEx(ByVal lphPhoneApp As Int64, ByVal hInstance As Integer, ByVal lpfnCallback As Int64, ByVal lpszAppName As String, ByVal lpdwNumDevs As Integer, ByVal lpdwAPIVersion As Int64, ByVal lpPhoneInitializeExParams As Int64) As Integer
+    Public Function phoneInitializeEx(ByVal lphPhoneApp As Int64, ByVal hInstance As Integer, ByVal lpfnCallback As Int64, ByVal lpszAppName As String, ByVal lpdwNumDevs As Int64, ByVal lpdwAPIVersion As Int64, ByVal lpPhoneInitializeExParams As Int64) As Integer
         On Error GoTo Handler
 
         DebugOutput(1, "phoneInitialize: {0}", lphPhoneApp.ToString & "," & hInstance & "," & lpfnCallback.ToString & "," & lpszAppName & "," & lpdwNumDevs.ToString & "," & lpdwAPIVersion.ToString & "," & lpPhoneInitializeExParams.ToString)
