@@ -22,6 +22,8 @@ Public Class Host
     Private ReadOnly m_Apps As New List(Of Tapi32)
 
     Public Sub New(Optional sPassword As String = "secret")
+        ' A new process's mask: an ADP application clears its TRUNK bit for the whole process.
+        TapiDef.LINECALLINFOSTATE_ALL = TapiDef.LINECALLINFOSTATE_ALL Or TapiDef.LINECALLINFOSTATE_TRUNK
         Server = New UCServer.Server(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UCServer.dat"))
         Server.Start(0)
         Using k As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\UcTapi")
@@ -99,6 +101,43 @@ Public Class Host
             Threading.Thread.Sleep(50)
         Loop
     End Function
+
+    ''' <summary>Applications on the first devices (201, 202, 203, 300), a line open on each.</summary>
+    Public Function Lines(iCount As Integer, Optional sAppName As String = "Tests") As Line()
+        Return Enumerable.Range(0, iCount).Select(Function(i)
+                                                      Dim tapi As Tapi32 = Start(sAppName)
+                                                      Return New Line With {.Host = Me, .Tapi = tapi, .Handle = Open(tapi, i), .Instance = i + 100}
+                                                  End Function).ToArray
+    End Function
+
+    ''' <summary>An application's open line. Handles are the application's own, so its messages are
+    ''' told apart by the callback instance.</summary>
+    Public Class Line
+        Public Host As Host
+        Public Tapi As Tapi32
+        Public Handle, Instance As Integer
+
+        Public Function WaitFor(fits As Func(Of Msg, Boolean), Optional iSeconds As Integer = 5) As Msg
+            Return Host.WaitFor(Function(m) m.dwInstance = Instance AndAlso fits(m), iSeconds)
+        End Function
+
+        ''' <summary>Waits for the call state on the call handle.</summary>
+        Public Sub State(hCall As Integer, iState As Integer, Optional iSeconds As Integer = 5)
+            WaitFor(Function(m) m.hDevice = hCall AndAlso m.dwMsg = 2 AndAlso m.p1 = iState, iSeconds)
+        End Sub
+
+        ''' <summary>Waits for LINE_APPNEWCALL; returns the new call's handle.</summary>
+        Public Function NewCall() As Integer
+            Return CInt(WaitFor(Function(m) m.hDevice = Handle AndAlso m.dwMsg = 23).p2)
+        End Function
+
+        ''' <summary>lineMakeCall; returns the call's handle.</summary>
+        Public Function MakeCall(sDestination As String) As Integer
+            Dim lph As IntPtr = Host.Alloc(8)
+            Assert.True(Tapi.lineMakeCall(-1, False, Handle, 0, lph.ToInt64, sDestination, 0, 0) > 0)
+            Return Marshal.ReadInt32(lph)
+        End Function
+    End Class
 
     Public Function Has(fits As Func(Of Msg, Boolean)) As Boolean
         SyncLock Messages

@@ -13,6 +13,13 @@ Partial Public Class Server
         End SyncLock
     End Function
 
+    ''' <summary>The devices as they stand now (copies).</summary>
+    Public Function Devices() As List(Of dbPacket)
+        SyncLock m_Sync
+            Return Table("DEVICE").Select(Function(x) x.Clone).ToList
+        End SyncLock
+    End Function
+
     Private Shared Function ConnectionData(conn As dbPacket) As dbPacket
         Dim p As New dbPacket("Data")
         p.Id = conn.Id
