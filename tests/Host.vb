@@ -15,23 +15,25 @@ Public Class Host
         Public p1, p2, p3 As ULong
     End Structure
 
-    Public ReadOnly Server As UCServer.Server
+    Public Server As UCServer.Server
     Public ReadOnly Messages As New List(Of Msg)
     Private ReadOnly m_Callback As Interfaces.MasterLineEvent_Delegate64
     Private ReadOnly m_Memory As New List(Of IntPtr)
     Private ReadOnly m_Apps As New List(Of Tapi32)
+    Private ReadOnly m_Port As Integer
 
     Public Sub New(Optional sPassword As String = "secret")
         ' A new process's mask: an ADP application clears its TRUNK bit for the whole process.
         TapiDef.LINECALLINFOSTATE_ALL = TapiDef.LINECALLINFOSTATE_ALL Or TapiDef.LINECALLINFOSTATE_TRUNK
         Server = New UCServer.Server(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UCServer.dat"))
         Server.Start(0)
+        m_Port = Server.Port
         Using k As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\UcTapi")
             For Each sName As String In k.GetValueNames
                 k.DeleteValue(sName)
             Next
         End Using
-        Registry.SetValue(Key, "Server", "localhost:" & Server.Port)
+        Registry.SetValue(Key, "Server", "localhost:" & m_Port)
         Registry.SetValue(Key, "User", "tapi")
         Registry.SetValue(Key, "Password", Tapi32.EncodeTextAes(sPassword, "UC"))
         m_Callback = Sub(hDevice, dwMsg, dwInstance, p1, p2, p3)
@@ -39,6 +41,14 @@ Public Class Host
                              Messages.Add(New Msg With {.hDevice = hDevice, .dwMsg = dwMsg, .dwInstance = dwInstance, .p1 = p1.ToUInt64, .p2 = p2.ToUInt64, .p3 = p3.ToUInt64})
                          End SyncLock
                      End Sub
+    End Sub
+
+    ''' <summary>Stops the server; with a data file, starts a new one from it on the same port.</summary>
+    Public Sub Restart(Optional sDataFile As String = Nothing)
+        Server.Stop()
+        If sDataFile Is Nothing Then Return
+        Server = New UCServer.Server(sDataFile)
+        Server.Start(m_Port)
     End Sub
 
     Public ReadOnly Property Callback As Long
@@ -81,10 +91,10 @@ Public Class Host
         Return Marshal.PtrToStringAnsi(p + Int(p, iSizeAt + 4), iSize - 1)
     End Function
 
-    ''' <summary>Opens a line, its handle is returned; dwCallbackInstance is the device index + 100.</summary>
-    Public Function Open(tapi As Tapi32, iDevice As Integer) As Integer
+    ''' <summary>Opens a line, its handle is returned; dwCallbackInstance is the device index + 100 unless given.</summary>
+    Public Function Open(tapi As Tapi32, iDevice As Integer, Optional iInstance As Integer = -1) As Integer
         Dim lph As IntPtr = Alloc(8)
-        Assert.Equal(0, tapi.lineOpen(False, 1, iDevice, lph.ToInt64, &H20001, 0, iDevice + 100, 4, 4, 0, 0))
+        Assert.Equal(0, tapi.lineOpen(False, 1, iDevice, lph.ToInt64, &H20001, 0, If(iInstance < 0, iDevice + 100, iInstance), 4, 4, 0, 0))
         Return Marshal.ReadInt32(lph)
     End Function
 
@@ -103,10 +113,10 @@ Public Class Host
     End Function
 
     ''' <summary>Applications on the first devices (201, 202, 203, 300), a line open on each.</summary>
-    Public Function Lines(iCount As Integer, Optional sAppName As String = "Tests") As Line()
+    Public Function Lines(iCount As Integer, Optional sAppName As String = "Tests", Optional iInstance As Integer = 100) As Line()
         Return Enumerable.Range(0, iCount).Select(Function(i)
                                                       Dim tapi As Tapi32 = Start(sAppName)
-                                                      Return New Line With {.Host = Me, .Tapi = tapi, .Handle = Open(tapi, i), .Instance = i + 100}
+                                                      Return New Line With {.Host = Me, .Tapi = tapi, .Handle = Open(tapi, i, iInstance + i), .Instance = iInstance + i}
                                                   End Function).ToArray
     End Function
 

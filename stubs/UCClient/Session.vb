@@ -1,7 +1,8 @@
 ' Stand-in for the maker's UCClient library, which can't be had here (see README): the session to
-' the UC server. It connects over TCP to the stand-in server in stubs/UCServer ("host" or
-' "host:port", port 21050 by default), sends requests and waits for their answers, and raises
-' what the server pushes from its reader thread.
+' the UC server. It connects over TCP to the stand-in in stubs/UCServer ("host" or "host:port",
+' port 21050 by default), sends requests and waits for their answers. What the server pushes is
+' raised in order on an event thread of its own, so a handler may wait for a lock that a caller
+' holds while it waits for an answer.
 
 Imports System.Net.Sockets
 
@@ -18,12 +19,15 @@ Public Class Session
     Private m_Client As TcpClient
     Private m_Reader As BinaryReader
     Private m_Writer As BinaryWriter
-    Private m_Thread As Thread
+    Private m_EventThread As Thread
     Private m_Connected As Boolean
     Private m_Closing As Boolean
     Private m_NextId As Integer
     ' Request id -> answer; Nothing until the answer comes.
     Private ReadOnly m_Answers As New Dictionary(Of String, dbPacket)
+    ' Pushed packets waiting for the event thread, and how many were queued and raised so far.
+    Private ReadOnly m_Events As New Queue(Of dbPacket)
+    Private m_Queued, m_Raised As Integer
     Private ReadOnly m_Lists As New Dictionary(Of String, Entities)
 
     Public ReadOnly Property Connected As Boolean
@@ -50,8 +54,10 @@ Public Class Session
             Return Failure("NOCONNECTION", ex.Message)
         End Try
         m_Connected = True
-        m_Thread = New Thread(AddressOf ReadLoop) With {.IsBackground = True, .Name = "UCClient reader"}
-        m_Thread.Start()
+        Dim reader As New Thread(AddressOf ReadLoop) With {.IsBackground = True, .Name = "UCClient reader"}
+        reader.Start()
+        m_EventThread = New Thread(AddressOf EventLoop) With {.IsBackground = True, .Name = "UCClient events"}
+        m_EventThread.Start()
 
         Dim p As New dbPacket("Login")
         p.Value("User") = sUser
@@ -127,20 +133,21 @@ Public Class Session
         Return Request("RESOURCE", p)
     End Function
 
+    ' A change to entities returns after the live lists have raised what it changed.
     Public Function dbCreate(sEntity As String, oValues As dbPacket) As dbResult
         Dim p As dbPacket = NewRequest(sEntity, Nothing)
         p.SetSubPacket(WithName(oValues, "Values"))
-        Return Request("CREATE", p)
+        Return Request("CREATE", p, True)
     End Function
 
     Public Function dbSet(sEntity As String, oFilter As dbFilter, oValues As dbPacket, Optional oContext As Object = Nothing, Optional sDuplicates As String = "") As dbResult
         Dim p As dbPacket = NewRequest(sEntity, oFilter)
         p.SetSubPacket(WithName(oValues, "Values"))
-        Return Request("SET", p)
+        Return Request("SET", p, True)
     End Function
 
     Public Function dbDelete(sEntity As String, oFilter As dbFilter) As dbResult
-        Return Request("DELETE", NewRequest(sEntity, oFilter))
+        Return Request("DELETE", NewRequest(sEntity, oFilter), True)
     End Function
 
     Public Function Ping(sText As String) As dbResult
@@ -201,9 +208,9 @@ Public Class Session
         End Try
     End Function
 
-    ''' <summary>Sends a request and waits for its answer. Called from the reader thread (inside
-    ''' an event handler), it reads on by itself until the answer comes.</summary>
-    Private Function Request(sOperation As String, p As dbPacket) As dbResult
+    ''' <summary>Sends a request and waits for its answer; with bFence, also for the event thread to
+    ''' raise what was pushed before the answer.</summary>
+    Private Function Request(sOperation As String, p As dbPacket, Optional bFence As Boolean = False) As dbResult
         If Not m_Connected Then Return Failure("NOTCONNECTED", "Not connected")
         Dim sId As String = CStr(Interlocked.Increment(m_NextId))
         SyncLock m_Answers
@@ -211,28 +218,24 @@ Public Class Session
         End SyncLock
         Dim answer As dbPacket = Nothing
         If Write(sOperation, sId, p) Then
-            If Thread.CurrentThread Is m_Thread Then
-                Try
-                    Do While m_Answers(sId) Is Nothing
-                        Dispatch(dbPacket.Read(m_Reader))
-                    Loop
-                Catch ex As Exception
-                    LinkLost()
-                End Try
-            Else
-                Dim limit As Date = Now.AddMilliseconds(RequestTimeoutMs)
-                SyncLock m_Answers
-                    Do While m_Answers(sId) Is Nothing AndAlso m_Connected AndAlso Now < limit
-                        Monitor.Wait(m_Answers, 200)
-                    Loop
-                End SyncLock
-            End If
+            Dim limit As Date = Now.AddMilliseconds(RequestTimeoutMs)
+            SyncLock m_Answers
+                Do While m_Answers(sId) Is Nothing AndAlso m_Connected AndAlso Now < limit
+                    Monitor.Wait(m_Answers, 200)
+                Loop
+                answer = m_Answers(sId)
+                m_Answers.Remove(sId)
+            End SyncLock
         End If
-        SyncLock m_Answers
-            answer = m_Answers(sId)
-            m_Answers.Remove(sId)
-        End SyncLock
         If answer Is Nothing Then Return Failure(If(m_Connected, "TIMEOUT", "NOTCONNECTED"), "No answer from the server")
+        If bFence AndAlso Thread.CurrentThread IsNot m_EventThread Then
+            Dim iQueued As Integer = CInt(answer.Value("_Queued"))
+            SyncLock m_Events
+                Do While m_Raised < iQueued AndAlso m_Connected
+                    Monitor.Wait(m_Events, 200)
+                Loop
+            End SyncLock
+        End If
         Return ToResult(answer)
     End Function
 
@@ -250,39 +253,71 @@ Public Class Session
         Return res
     End Function
 
+    ''' <summary>Answers go to their waiting requests; everything else to the event thread.</summary>
     Private Sub ReadLoop()
         Try
             Do
-                Dispatch(dbPacket.Read(m_Reader))
-            Loop
-        Catch ex As Exception
-            LinkLost()
-        End Try
-    End Sub
-
-    Private Sub LinkLost()
-        Dim bWasUp As Boolean = m_Connected AndAlso Not m_Closing
-        m_Connected = False
-        SyncLock m_Answers
-            Monitor.PulseAll(m_Answers)
-        End SyncLock
-        If bWasUp Then RaiseEvent AsyncEvent("SESSION", "DISCONNECTED", New dbPacket("Event"))
-    End Sub
-
-    Private Sub Dispatch(p As dbPacket)
-        Dim sKind As String = CStr(p.Value("Kind", ""))
-        Dim data As dbPacket = p.SubPacket("Data", True)
-        Select Case sKind
-            Case "RES"
+                Dim p As dbPacket = dbPacket.Read(m_Reader)
                 Dim sId As String = CStr(p.Value("RequestId", ""))
-                If sId.StartsWith("PENDING:") Then
-                    RaiseEvent AsyncResponse(sId, ToResult(p))
-                Else
+                If CStr(p.Value("Kind")) = "RES" AndAlso Not sId.StartsWith("PENDING:") Then
+                    SyncLock m_Events
+                        p.Value("_Queued") = m_Queued
+                    End SyncLock
                     SyncLock m_Answers
                         If m_Answers.ContainsKey(sId) Then m_Answers(sId) = p
                         Monitor.PulseAll(m_Answers)
                     End SyncLock
+                Else
+                    Enqueue(p)
                 End If
+            Loop
+        Catch ex As Exception
+            Dim bWasUp As Boolean = m_Connected AndAlso Not m_Closing
+            m_Connected = False
+            SyncLock m_Answers
+                Monitor.PulseAll(m_Answers)
+            End SyncLock
+            If bWasUp Then Enqueue(New dbPacket("Event", "Kind=EVT,Category=SESSION,Event=DISCONNECTED"))
+            Enqueue(Nothing)
+        End Try
+    End Sub
+
+    Private Sub Enqueue(p As dbPacket)
+        SyncLock m_Events
+            m_Events.Enqueue(p)
+            m_Queued += 1
+            Monitor.PulseAll(m_Events)
+        End SyncLock
+    End Sub
+
+    ''' <summary>Raises the pushed packets in order, until the link is gone.</summary>
+    Private Sub EventLoop()
+        Do
+            Dim p As dbPacket
+            SyncLock m_Events
+                Do While m_Events.Count = 0
+                    Monitor.Wait(m_Events)
+                Loop
+                p = m_Events.Dequeue()
+            End SyncLock
+            If p Is Nothing Then Exit Do
+            Try
+                Dispatch(p)
+            Catch ex As Exception
+                ' A handler's error does not stop the events that follow.
+            End Try
+            SyncLock m_Events
+                m_Raised += 1
+                Monitor.PulseAll(m_Events)
+            End SyncLock
+        Loop
+    End Sub
+
+    Private Sub Dispatch(p As dbPacket)
+        Dim data As dbPacket = p.SubPacket("Data", True)
+        Select Case CStr(p.Value("Kind", ""))
+            Case "RES"
+                RaiseEvent AsyncResponse(CStr(p.Value("RequestId")), ToResult(p))
             Case "MON"
                 RaiseEvent AsyncMonitor(CStr(p.Value("MonitorId")), CStr(p.Value("Event")), data)
             Case "EVT"

@@ -12,6 +12,8 @@ Partial Public Class Server
     Private ReadOnly m_Tables As New Dictionary(Of String, List(Of dbPacket))(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly m_Clients As New List(Of ClientLink)
     Private m_Listener As TcpListener
+    ' What is pushed once the answer to the request in hand is sent.
+    Private ReadOnly m_AfterAnswer As New List(Of Action)
 
     ''' <summary>One connected client: its link, and the monitors and live lists it asked for.</summary>
     Private Class ClientLink
@@ -44,6 +46,7 @@ Partial Public Class Server
     ''' <summary>Listens on 127.0.0.1 (port 0 takes a free one).</summary>
     Public Sub Start(iPort As Integer)
         m_Listener = New TcpListener(IPAddress.Loopback, iPort)
+        m_Listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
         m_Listener.Start()
         Dim t As New Thread(AddressOf AcceptLoop) With {.IsBackground = True}
         t.Start(m_Listener)
@@ -88,6 +91,10 @@ Partial Public Class Server
                     answer.Value("Kind") = "RES"
                     answer.Value("RequestId") = request.Value("RequestId")
                     Post(c, answer)
+                    For Each after As Action In m_AfterAnswer
+                        after()
+                    Next
+                    m_AfterAnswer.Clear()
                 End SyncLock
             Loop
         Catch ex As Exception
@@ -218,16 +225,12 @@ Partial Public Class Server
                 Dim monitor As dbPacket = If(oFilter, New dbPacket("Filter")).Clone
                 monitor.Value("Entity") = sEntity
                 c.Monitors(sId) = monitor
+                ' The initial values follow the answer.
                 If CStr(request.Value("Options", "")).Contains("InitialValues") Then
-                    If sEntity = "DEVICE" Then
-                        For Each row As dbPacket In Find("DEVICE", oFilter)
-                            PostMonitor(c, sId, "UPDATE", DeviceState(row))
-                        Next
-                    Else
-                        For Each conn As dbPacket In m_Connections.Where(Function(x) Matches(oFilter, x)).ToList
-                            PostMonitor(c, sId, "ADD", ConnectionData(conn))
-                        Next
-                    End If
+                    Dim rows As List(Of dbPacket) = If(sEntity = "DEVICE", Find("DEVICE", oFilter), m_Connections.Where(Function(x) Matches(oFilter, x)).ToList)
+                    For Each row As dbPacket In rows
+                        m_AfterAnswer.Add(Sub() PostMonitor(c, sId, If(sEntity = "DEVICE", "UPDATE", "ADD"), If(sEntity = "DEVICE", DeviceState(row), ConnectionData(row))))
+                    Next
                 End If
                 Return Answer(True)
             Case "MONITOREND"
