@@ -76,7 +76,7 @@ Start:
         oPacket.Value("Destination") = lpszDestAddress
 
         m_Session.Send(oPacket)
-        SendDelayedReply(-1, oTapiObjectCall.LineInstance, dwRequestId, 0, 0)
+        SendDelayedReply(dwRequestId, oTapiObjectCall.LineInstance, dwRequestId, 0, 0)
 
         lineConsult = dwRequestId
 
@@ -165,7 +165,7 @@ Start:
         oPacket.Value("ConsultId") = oTapiObjectCallConsult.Id
 
         m_Session.Send(oPacket)
-        SendDelayedReply(-1, oTapiObjectCall.LineInstance, dwRequestId, 0, 0)
+        SendDelayedReply(dwRequestId, oTapiObjectCall.LineInstance, dwRequestId, 0, 0)
 
         lineCancelTransfer = dwRequestId
     End Function

@@ -383,7 +383,7 @@ ErrHandler:
     m_Session.Send(oPacket)
     ' No call handle is known at this point, so 0 is written.
     Marshal.WriteInt32(lphCall, 0)
-    SendDelayedReply(-1, oDev.LineInstance, dwRequestId, 0, 0)
+    SendDelayedReply(dwRequestId, oDev.LineInstance, dwRequestId, 0, 0)
     Return dwRequestId
 
     Exit Function

@@ -12,7 +12,8 @@ Partial Public Class Server
     Private ReadOnly m_Tables As New Dictionary(Of String, List(Of dbPacket))(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly m_Clients As New List(Of ClientLink)
     Private m_Listener As TcpListener
-    ' What is pushed once the answer to the request in hand is sent.
+    ' What is pushed on the next tick once the answer to the request in hand is sent.
+    Private Const TickMs As Integer = 100
     Private ReadOnly m_AfterAnswer As New List(Of Action)
 
     ''' <summary>One connected client: its link, and the monitors and live lists it asked for.</summary>
@@ -91,10 +92,11 @@ Partial Public Class Server
                     answer.Value("Kind") = "RES"
                     answer.Value("RequestId") = request.Value("RequestId")
                     Post(c, answer)
-                    For Each after As Action In m_AfterAnswer
-                        after()
-                    Next
-                    m_AfterAnswer.Clear()
+                    If m_AfterAnswer.Count > 0 Then
+                        Dim after As List(Of Action) = m_AfterAnswer.ToList
+                        m_AfterAnswer.Clear()
+                        ThreadPool.QueueUserWorkItem(Sub() Later(after))
+                    End If
                 End SyncLock
             Loop
         Catch ex As Exception
@@ -103,6 +105,14 @@ Partial Public Class Server
             End SyncLock
             c.Client.Close()
         End Try
+    End Sub
+
+    ''' <summary>Runs on the server's next timer tick, as the real server sends initial values.</summary>
+    Private Sub Later(actions As List(Of Action))
+        Thread.Sleep(TickMs)
+        SyncLock m_Sync
+            actions.ForEach(Sub(a) a())
+        End SyncLock
     End Sub
 
     Private Sub Post(c As ClientLink, p As dbPacket)
@@ -225,7 +235,7 @@ Partial Public Class Server
                 Dim monitor As dbPacket = If(oFilter, New dbPacket("Filter")).Clone
                 monitor.Value("Entity") = sEntity
                 c.Monitors(sId) = monitor
-                ' The initial values follow the answer.
+                ' The initial values follow the answer, on the next tick.
                 If CStr(request.Value("Options", "")).Contains("InitialValues") Then
                     Dim rows As List(Of dbPacket) = If(sEntity = "DEVICE", Find("DEVICE", oFilter), m_Connections.Where(Function(x) Matches(oFilter, x)).ToList)
                     For Each row As dbPacket In rows
