@@ -86,9 +86,11 @@ Public Class CallFeatureTests
     ''' <summary>The first line sets up a consult call to 203 on its call with 202.</summary>
     Private Shared Function Consult(l() As Host.Line, h() As Integer, Optional bConference As Boolean = False) As Integer
         Dim lph As IntPtr = l(0).Host.Alloc(8)
-        Dim iRequest As Integer = If(bConference,
-            l(0).Tapi.lineSetupConference(-1, False, h(0), l(0).Handle, 0, lph.ToInt64, 3, 0),
-            l(0).Tapi.lineSetupTransfer(-1, False, h(0), 0, lph.ToInt64, 0))
+        If bConference Then
+            l(0).Tapi.lineSetupConference(-1, False, h(0), l(0).Handle, 0, lph.ToInt64, 3, 0)
+        Else
+            l(0).Tapi.lineSetupTransfer(-1, False, h(0), 0, lph.ToInt64, 0)
+        End If
         Dim hConsult As Integer = Marshal.ReadInt32(lph)
         l(0).WaitFor(Function(m) m.dwMsg = 12 AndAlso m.p3 = hConsult)
         l(0).State(hConsult, DIALTONE)
@@ -175,11 +177,7 @@ Public Class CallFeatureTests
             Assert.Equal(&H80000018, l(0).Tapi.lineGenerateDigits(False, 7, 0, "1", 0))
             Assert.Equal(0, l(0).Tapi.lineGenerateDigits(False, h(0), 0, "123#", 0))
             Assert.Equal(0, l(0).Tapi.lineMonitorDigits(h(0), 2))
-            Dim limit As Date = Now.AddSeconds(5)
-            Do Until host.Server.Connections.Any(Function(c) CStr(c.Value("DTMF")) = "123#") OrElse Now > limit
-                Threading.Thread.Sleep(50)
-            Loop
-            Assert.True(host.Server.Connections.Any(Function(c) CStr(c.Value("DTMF")) = "123#"))
+            Assert.True(Host.Until(Function() host.Server.Connections.Any(Function(c) CStr(c.Value("DTMF")) = "123#")))
         End Using
     End Sub
 
@@ -230,13 +228,10 @@ Public Class CallFeatureTests
             Assert.Equal(&H8000002B, a.lineGetAgentStatus(False, 7, 0, p.ToInt64))
             For Each pair In {({2, 2}), ({64, 8}), ({128, 128}), ({1, 1}), ({&H30004, 4})}
                 Assert.Equal(0, a.lineSetAgentState(l(0).Handle, 0, pair(0), 0))
-                Dim limit As Date = Now.AddSeconds(5)
-                Do
-                    Assert.Equal(0, a.lineGetAgentStatus(False, l(0).Handle, 0, p.ToInt64))
-                    If Host.Int(p, 24) = pair(1) OrElse Now > limit Then Exit Do
-                    Threading.Thread.Sleep(50)
-                Loop
-                Assert.Equal(pair(1), Host.Int(p, 24))
+                Dim iState As Integer = pair(1)
+                Host.Until(Function() a.lineGetAgentStatus(False, l(0).Handle, 0, p.ToInt64) <> 0 OrElse Host.Int(p, 24) = iState)
+                Assert.Equal(0, a.lineGetAgentStatus(False, l(0).Handle, 0, p.ToInt64))
+                Assert.Equal(iState, Host.Int(p, 24))
             Next
             Assert.Equal("3", host.Server.Devices.First(Function(d) CStr(d.Value("ShortName")) = "201").Value("AgentReason"))
             Marshal.WriteInt32(p, 40)

@@ -40,12 +40,11 @@ Public Class ConfigTests
             Microsoft.Win32.Registry.SetValue(Host.Key, "UcPath", AppDomain.CurrentDomain.BaseDirectory)
             Assert.Equal(0, New Tapi32().lineConfigProvider(0, 1))
             Dim tool As Process = Nothing
-            Dim limit As Date = Now.AddSeconds(10)
-            Do While tool Is Nothing AndAlso Now < limit
-                tool = Process.GetProcesses.FirstOrDefault(Function(p) IO.File.Exists("/proc/" & p.Id & "/cmdline") AndAlso
-                                                               IO.File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains("UcConfig.exe"))
-                Threading.Thread.Sleep(100)
-            Loop
+            Host.Until(Function()
+                           tool = Process.GetProcesses.FirstOrDefault(Function(p) IO.File.Exists("/proc/" & p.Id & "/cmdline") AndAlso
+                                                                          IO.File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains("UcConfig.exe"))
+                           Return tool IsNot Nothing
+                       End Function, 10)
             Assert.NotNull(tool)
             tool.Kill()
         End Using

@@ -98,18 +98,27 @@ Public Class Host
         Return Marshal.ReadInt32(lph)
     End Function
 
-    ''' <summary>Waits up to iSeconds for a message that fits.</summary>
-    Public Function WaitFor(fits As Func(Of Msg, Boolean), Optional iSeconds As Integer = 5) As Msg
+    ''' <summary>Polls until done is True or iSeconds pass; returns done's last answer.</summary>
+    Public Shared Function Until(done As Func(Of Boolean), Optional iSeconds As Integer = 5) As Boolean
         Dim limit As Date = Now.AddSeconds(iSeconds)
-        Do
-            SyncLock Messages
-                For Each m As Msg In Messages
-                    If fits(m) Then Return m
-                Next
-            End SyncLock
-            If Now > limit Then Assert.Fail("The message did not come")
+        Do Until done()
+            If Now > limit Then Return False
             Threading.Thread.Sleep(50)
         Loop
+        Return True
+    End Function
+
+    ''' <summary>Waits up to iSeconds for a message that fits.</summary>
+    Public Function WaitFor(fits As Func(Of Msg, Boolean), Optional iSeconds As Integer = 5) As Msg
+        Dim found As Msg
+        If Not Until(Function()
+                         SyncLock Messages
+                             Dim i As Integer = Messages.FindIndex(Function(m) fits(m))
+                             If i >= 0 Then found = Messages(i)
+                             Return i >= 0
+                         End SyncLock
+                     End Function, iSeconds) Then Assert.Fail("The message did not come")
+        Return found
     End Function
 
     ''' <summary>Applications on the first devices (201, 202, 203, 300), a line open on each.</summary>

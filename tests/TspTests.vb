@@ -21,13 +21,11 @@ Public Class TspTests
         End Sub
 
     Private Sub WaitFor(list As IList, fits As Func(Of Object, Boolean))
-        Dim limit As Date = Now.AddSeconds(5)
-        Do Until Now > limit
-            SyncLock list
-                If list.Cast(Of Object).Any(fits) Then Return
-            End SyncLock
-            Threading.Thread.Sleep(50)
-        Loop
+        If Host.Until(Function()
+                          SyncLock list
+                              Return list.Cast(Of Object).Any(fits)
+                          End SyncLock
+                      End Function) Then Return
         Assert.Fail("The event did not come: " & String.Join(" | ", list.Cast(Of Object).Select(Function(e) String.Join(",", CType(e, IEnumerable).Cast(Of Object)))))
     End Sub
 
