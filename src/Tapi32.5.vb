@@ -322,8 +322,8 @@ Start:
         ' id.
         sNewCall = CStr(oTapiObjectCall.oObject.Value("CallId", GetGuid(False)))
 
+        If dwRequestId = -1 Then dwRequestId = CInt(GetNextRequestId())
         If Len(sHeldCall) > 0 Then
-            If dwRequestId = -1 Then dwRequestId = CInt(GetNextRequestId())
             oPacket.Value("Entity") = "CONNECTION"
             oPacket.Value("Command") = "SetupTransfer"
             oPacket.Value("Id") = sHeldCall

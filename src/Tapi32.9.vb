@@ -175,7 +175,7 @@ Handler:
 
         ' A conference is set up as a transfer. Only a consult call is created, and lphConfCall is
         ' not written.
-        lineSetupTransfer(dwRequestId, bWide, hCall, 0, lphConsultCall, lpCallParams)
+        Return lineSetupTransfer(dwRequestId, bWide, hCall, 0, lphConsultCall, lpCallParams)
 
         Exit Function
 

@@ -86,13 +86,15 @@ Public Class CallFeatureTests
     ''' <summary>The first line sets up a consult call to 203 on its call with 202.</summary>
     Private Shared Function Consult(l() As Host.Line, h() As Integer, Optional bConference As Boolean = False) As Integer
         Dim lph As IntPtr = l(0).Host.Alloc(8)
+        Dim iRequest As Integer
         If bConference Then
-            l(0).Tapi.lineSetupConference(-1, False, h(0), l(0).Handle, 0, lph.ToInt64, 3, 0)
+            iRequest = l(0).Tapi.lineSetupConference(-1, False, h(0), l(0).Handle, 0, lph.ToInt64, 3, 0)
         Else
-            l(0).Tapi.lineSetupTransfer(-1, False, h(0), 0, lph.ToInt64, 0)
+            iRequest = l(0).Tapi.lineSetupTransfer(-1, False, h(0), 0, lph.ToInt64, 0)
         End If
         Dim hConsult As Integer = Marshal.ReadInt32(lph)
-        l(0).WaitFor(Function(m) m.dwMsg = 12 AndAlso m.p3 = hConsult)
+        ' The completion carries the request id that the call answered.
+        l(0).WaitFor(Function(m) m.dwMsg = 12 AndAlso m.p1 = iRequest AndAlso m.p3 = hConsult)
         l(0).State(hConsult, DIALTONE)
         l(0).Tapi.lineDial(-1, False, hConsult, "203", 0)
         l(0).State(h(0), ONHOLDPENDTRANSFER)
@@ -126,6 +128,7 @@ Public Class CallFeatureTests
         Using host As New Host
             Dim l = host.Lines(3)
             Dim h = Answered(l)
+            Assert.Equal(&H80000018, l(0).Tapi.lineSetupConference(-1, False, 7, l(0).Handle, 0, host.Alloc(8).ToInt64, 3, 0))
             Dim hConsult As Integer = Consult(l, h, True)
             l(0).Tapi.lineCompleteTransfer(-1, h(0), hConsult, 0, 2)
             l(0).State(h(0), CONFERENCED)
@@ -178,6 +181,10 @@ Public Class CallFeatureTests
             Assert.Equal(0, l(0).Tapi.lineGenerateDigits(False, h(0), 0, "123#", 0))
             Assert.Equal(0, l(0).Tapi.lineMonitorDigits(h(0), 2))
             Assert.True(Host.Until(Function() host.Server.Connections.Any(Function(c) CStr(c.Value("DTMF")) = "123#")))
+            ' lineDial without a held transfer sends the digits too, and answers a request id.
+            Dim iRequest As Integer = l(0).Tapi.lineDial(-1, False, h(0), "42", 0)
+            l(0).WaitFor(Function(m) m.dwMsg = 12 AndAlso m.p1 = iRequest AndAlso m.p2 = 0)
+            Assert.True(Host.Until(Function() host.Server.Connections.Any(Function(c) CStr(c.Value("DTMF")) = "123#42")))
         End Using
     End Sub
 

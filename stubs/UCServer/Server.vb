@@ -13,7 +13,7 @@ Partial Public Class Server
     Private ReadOnly m_Clients As New List(Of ClientLink)
     Private m_Listener As TcpListener
     ' What is pushed on the next tick once the answer to the request in hand is sent.
-    Private Const TickMs As Integer = 100
+    Private Const TickMs As Integer = 500
     Private ReadOnly m_AfterAnswer As New List(Of Action)
 
     ''' <summary>One connected client: its link, and the monitors and live lists it asked for.</summary>
