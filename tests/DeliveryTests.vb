@@ -100,6 +100,7 @@ Public Class DeliveryTests
             l(0).WaitFor(Function(m) m.hDevice = l(0).Handle AndAlso m.dwMsg = LINEDEVSTATE AndAlso m.p1 = OUTOFSERVICE)
             l(0).WaitFor(Function(m) m.hDevice = l(0).Handle AndAlso m.dwMsg = LINEDEVSTATE AndAlso m.p1 = REINIT)
             l(0).State(hCall, IDLE)
+            adp.State(hAdpCall, IDLE)
             Assert.Equal({OFFERING, DISCONNECTED, IDLE}, host.Messages.Where(Function(m) m.dwInstance = 200 AndAlso m.hDevice = hAdpCall AndAlso m.dwMsg = 2).Select(Function(m) CInt(m.p1)))
 
             host.Messages.Clear()
