@@ -39,11 +39,11 @@ Partial Public Class Tapi32
                     sArea = "999"
                 End If
                 If bWide Then
-                    Copy(System.Text.Encoding.Unicode.GetBytes(sCountry), 0, CType(lpszCountryCode, IntPtr), Len(sCountry) * 2)
-                    Copy(System.Text.Encoding.Unicode.GetBytes(sArea), 0, CType(lpszCityCode, IntPtr), Len(sArea) * 2)
+                    Copy(System.Text.Encoding.Unicode.GetBytes(sCountry & vbNullChar), 0, CType(lpszCountryCode, IntPtr), (Len(sCountry) + 1) * 2)
+                    Copy(System.Text.Encoding.Unicode.GetBytes(sArea & vbNullChar), 0, CType(lpszCityCode, IntPtr), (Len(sArea) + 1) * 2)
                 Else
-                    Copy(System.Text.Encoding.ASCII.GetBytes(sCountry), 0, CType(lpszCountryCode, IntPtr), Len(sCountry))
-                    Copy(System.Text.Encoding.ASCII.GetBytes(sArea), 0, CType(lpszCityCode, IntPtr), Len(sArea))
+                    Copy(System.Text.Encoding.ASCII.GetBytes(sCountry & vbNullChar), 0, CType(lpszCountryCode, IntPtr), Len(sCountry) + 1)
+                    Copy(System.Text.Encoding.ASCII.GetBytes(sArea & vbNullChar), 0, CType(lpszCityCode, IntPtr), Len(sArea) + 1)
                 End If
 
                 Exit For

@@ -196,12 +196,12 @@ ErrHandler:
                 lm = New LINEMESSAGE
                 glmCounter += 1
                 lm.iCounter = CUInt(glmCounter)
-                lm.hDevice = CUInt(hDevice)
-                lm.dwCallbackInstance = CUInt(hInstance)
-                lm.dwMessageID = CUInt(iMessage)
-                lm.dwParam1 = CUInt(iParam1)
-                lm.dwParam2 = CUInt(iParam2)
-                lm.dwParam3 = CUInt(iParam3)
+                lm.hDevice = CUInt(hDevice And &HFFFFFFFFL)
+                lm.dwCallbackInstance = CUInt(hInstance And &HFFFFFFFFL)
+                lm.dwMessageID = CUInt(iMessage And &HFFFFFFFFL)
+                lm.dwParam1 = CUInt(iParam1 And &HFFFFFFFFL)
+                lm.dwParam2 = CUInt(iParam2 And &HFFFFFFFFL)
+                lm.dwParam3 = CUInt(iParam3 And &HFFFFFFFFL)
                 DebugOutput(1, "Queue - Dev (" & lm.iCounter & "): " & hDevice & ", Msg: " & iMessage & ", Inst: " & hInstance & ", P1: " & iParam1 & ", P2: " & iParam2 & ", P3: " & iParam3)
                 m_Messages.Enqueue(lm)
                 ' A ManualResetEvent stays signalled until it is reset, so several queued messages
@@ -234,7 +234,7 @@ ErrHandler:
 
         Else
             If (gEventProc IsNot Nothing) Then
-                gEventProc.DynamicInvoke(CUInt(hDevice), CUInt(iMessage), CUInt(hInstance), CType(CULng(iParam1), UIntPtr), CType(CULng(iParam2), UIntPtr), CType(CULng(iParam3), UIntPtr))
+                gEventProc.DynamicInvoke(CUInt(hDevice And &HFFFFFFFFL), CUInt(iMessage And &HFFFFFFFFL), CUInt(hInstance And &HFFFFFFFFL), CType(CULng(iParam1 And &HFFFFFFFFL), UIntPtr), CType(CULng(iParam2 And &HFFFFFFFFL), UIntPtr), CType(CULng(iParam3 And &HFFFFFFFFL), UIntPtr))
                 Exit Sub
             End If
         End If
@@ -260,7 +260,7 @@ ErrHandler:
 
         If (gEventProc IsNot Nothing) Then
             SyncLock gEventProc
-                gEventProc.DynamicInvoke(hDevice, iMessage, hInstance, iParam1, iParam2, iParam3)
+                gEventProc.DynamicInvoke(CUInt(hDevice And &HFFFFFFFFL), CUInt(iMessage And &HFFFFFFFFL), CUInt(hInstance And &HFFFFFFFFL), CType(CULng(iParam1 And &HFFFFFFFFL), UIntPtr), CType(CULng(iParam2 And &HFFFFFFFFL), UIntPtr), CType(CULng(iParam3 And &HFFFFFFFFL), UIntPtr))
             End SyncLock
         End If
 

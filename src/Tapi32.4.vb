@@ -218,7 +218,7 @@ Failed:
         Resume Next
 NoError:
 
-        SyncLock TapiObjects.SyncRoot
+        SyncLock m_ObjectsSync
 
             For i As Integer = 0 To UBound(TapiObjects) - 1
                 If TapiObjects(i) Is Nothing Then Continue For
@@ -250,7 +250,7 @@ Failed:
         Resume Next
 NoError:
 
-        SyncLock TapiObjects.SyncRoot
+        SyncLock m_ObjectsSync
 
             For i As Integer = 0 To UBound(TapiObjects) - 1
                 If TapiObjects(i) Is Nothing Then Continue For
@@ -288,7 +288,7 @@ NoError:
 
         DebugOutput(1, "##GetCallId1")
 
-        SyncLock gCallIds.SyncRoot
+        SyncLock m_CallIdsSync
 
             Dim iMax As Integer = UBound(gCallIds)
             Dim i As Integer
@@ -409,6 +409,8 @@ Failed:
 NoError:
 
         dwDeviceId = m_DeviceList.Length
+        ' The one empty entry left when no device was loaded is where m_Entities_Added puts the first.
+        If dwDeviceId = 1 AndAlso Len(m_DeviceList(0).Id) = 0 Then dwDeviceId = 0
 
         If Len(sShortName) = 0 Then Return -1
 

@@ -255,6 +255,7 @@ Start:
                 oServiceController.Start()
                 System.Threading.Thread.Sleep(5000)
             End If
+            oServiceController.Dispose()
             Process.Start(gUcPath & "UcConfig.exe")
         Else
             Dim oUI As frmConfig
@@ -630,6 +631,9 @@ Start:
             oAddressStatus.dwForwardSize = 32
             oAddressStatus.dwForwardOffset = 64
             oAddressStatus.dwForwardMode = TapiDef.LINEFORWARDMODE_UNCONDITIONAL
+            ' The entry is copied when the caller's buffer holds it; else dwNeededSize asks for it.
+            oAddressStatus.dwNeededSize = 64 + 32
+            If lngSizeGiv >= oAddressStatus.dwNeededSize Then oAddressStatus.dwUsedSize = oAddressStatus.dwNeededSize
         End If
 
         ' The structure is filled only when the caller's dwTotalSize covers the used size. A null

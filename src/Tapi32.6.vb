@@ -260,6 +260,7 @@ handler:
 		Dim myMadre As TapiObject = FetchObject(hCall)
 		Call DebugOutput(DebugLevel.Elements, "lineGetCallStatusFetchE: {0}", hCall & "," & lpCallStatus.ToString)
 		If myMadre Is Nothing Then Return ReturnCode.LineBadLineHandle
+		If myMadre.oObject Is Nothing Then Return ReturnCode.OperationUnavailable
 
 		If lpCallStatus <> 0 Then
 			lCbSize = Marshal.ReadInt32(lpCallStatus)

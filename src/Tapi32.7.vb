@@ -151,8 +151,9 @@ errlabel:
     End Function
     Public Function lineGetIcon(ByVal bWide As Boolean, ByVal dwDeviceID As Int32, ByVal lpszDeviceClass As String, ByVal lphIcon As Int64) As Int32
         On Error GoTo errlabel
-        ' The icon handle is written as 32 bits into the caller's slot.
-        Marshal.WriteInt32(lphIcon, My.Resources.telephone.Handle.ToInt32)
+        ' The icon is kept for this object's life, and its handle fills the caller's pointer-sized slot.
+        Static oIcon As System.Drawing.Icon = My.Resources.telephone
+        Marshal.WriteIntPtr(lphIcon, oIcon.Handle)
         Return 0
 
 errlabel:

@@ -60,7 +60,7 @@ Partial Public Class Tapi32
     ' the name checks chose.
     Select Case ProcessName
       Case "ACQUAINT" : m_Special = specialAcquaint
-      Case "SREPWC" : m_Special = m_SpecialNumberName
+      Case "SREPWC" : m_SpecialNumberName = True
       Case "CAMPORTAL" : m_Special = specialCam
       Case "ADPCOMSERVICE" : m_Special = specialADP
       Case "CANTECHXDS" : m_Special = specialCantech
@@ -70,7 +70,7 @@ Partial Public Class Tapi32
     ' the default, so the name and process checks only count when the Special key is absent.
     m_Special = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\UcTapi", "Special", m_Special)
     m_SpecialOptions = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\UcTapi", "SpecialOptions", "")
-    m_SpecialNumberName = IsTrue(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\UcTapi", "NumberName", ""))
+    m_SpecialNumberName = IsTrue(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\UcTapi", "NumberName", m_SpecialNumberName))
     m_SpecialRePresentTransfer = IsTrue(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\UcTapi", "RepresentTransfer", "1"))
 
     If m_Special = specialADP Then

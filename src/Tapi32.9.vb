@@ -268,6 +268,7 @@ Handler:
         ' pending with no server update.
         Threading.Thread.Sleep(8000)
 
+        oObject = FetchObject(hConsultCall)
         If (oObject Is Nothing) Then Return
 
         Dim iTapiHandle As Integer
@@ -339,6 +340,7 @@ Handler:
         oUcServer.Stop()
 
 Exit1:
+        If oUcServer IsNot Nothing Then oUcServer.Dispose()
         Return 0
 
 Handler:

@@ -16,6 +16,8 @@ Partial Public Class Tapi32
     Private m_DeviceList() As Device
 
     Private TapiObjects() As TapiObject
+    ' ReDim Preserve puts a new array in TapiObjects, so its locks take this object, which stays.
+    Private m_ObjectsSync As New Object
     ''' <summary>
     ''' Line handles run from &amp;H1001 up to &amp;H5FFE, and call handles from &amp;H6001 up to
     ''' &amp;HFFFE. The two ranges never overlap, so a handle alone tells a line from a call.
@@ -71,6 +73,7 @@ Partial Public Class Tapi32
     Private mrSync As New Object 'global syncobject
     Private gNextCallId As Long = 268435457
     Private gCallIds(0) As CallId
+    Private m_CallIdsSync As New Object ' the same for gCallIds
 
     Public Sub New()
         On Error GoTo lError
@@ -148,6 +151,7 @@ lNext:
                 t1.Start()
                 System.Threading.Thread.Sleep(5000)
             End If
+            t1.Dispose()
         End If
         DebugOutput(1, "Version: {0}, Special {1}", modVersion.GetVersionFull(), m_Special)
 
@@ -213,7 +217,7 @@ lNext:
                     ' list lock, named with the object's handle. The AM mode monitors only
                     ' connections, without initial values. Other modes also monitor device State
                     ' and request initial values.
-                    SyncLock TapiObjects.SyncRoot
+                    SyncLock m_ObjectsSync
                         For icount As Integer = 0 To UBound(TapiObjects) - 1
                             If TapiObjects(icount) IsNot Nothing Then
                                 Dim lHandle As Integer = TapiObjects(icount).Handle
@@ -334,7 +338,7 @@ lNext:
         Dim iInd As Integer
         Dim iNew As Integer = -1
         Dim [cObj] As TapiObject
-        SyncLock TapiObjects.SyncRoot
+        SyncLock m_ObjectsSync
             ' Line objects always get a new slot at the end of the array, because the free-spot
             ' search below only runs for other types. A call whose Id is already tracked and not
             ' COMPLETED keeps its existing handle and is only rebound to the new line and event
@@ -409,7 +413,7 @@ lError:
         Resume Next
 lNext:
 
-        SyncLock TapiObjects.SyncRoot
+        SyncLock m_ObjectsSync
             For iInd As Integer = 0 To UBound(TapiObjects) - 1
                 If TapiObjects(iInd) IsNot Nothing Then
                     If TapiObjects(iInd).Handle = iHandle Then
@@ -430,7 +434,7 @@ lError:
         Resume Next
 lNext:
 
-        SyncLock TapiObjects.SyncRoot
+        SyncLock m_ObjectsSync
             For iInd As Integer = 0 To UBound(TapiObjects) - 1
                 If TapiObjects(iInd) IsNot Nothing Then
                     If TapiObjects(iInd).Id = sId Then
@@ -455,7 +459,7 @@ lError:
         Resume Next
 lNext:
 
-        SyncLock TapiObjects.SyncRoot
+        SyncLock m_ObjectsSync
             For iInd As Integer = 0 To UBound(TapiObjects) - 1
                 If TapiObjects(iInd) IsNot Nothing Then
                     If TapiObjects(iInd).Handle = iHandle Then
@@ -482,7 +486,7 @@ lError:
         Resume Next
 lNext:
 
-        SyncLock TapiObjects.SyncRoot
+        SyncLock m_ObjectsSync
             For iInd As Integer = 0 To UBound(TapiObjects) - 1
                 If TapiObjects(iInd) IsNot Nothing Then
                     If TapiObjects(iInd).Id = sId Then

@@ -220,7 +220,10 @@ Public Module TapiDef
         Public dwNumOnHoldPendCalls, dwAddressFeatures, dwNumRingsNoAnswer, dwForwardNumEntries As Integer
         Public dwForwardSize, dwForwardOffset, dwTerminalModesSize, dwTerminalModesOffset As Integer
         Public dwDevSpecificSize, dwDevSpecificOffset As Integer
+        ' The one 32-byte LINEFORWARD entry that lineGetAddressStatus reports at offset 64.
         Public dwForwardMode As Integer
+        Public dwCallerAddressSize, dwCallerAddressOffset, dwDestCountryCode, dwDestAddressSize, dwDestAddressOffset As Integer
+        Public dwCallerAddressType, dwDestAddressType As Integer
     End Structure
 
     <StructLayout(LayoutKind.Sequential)>

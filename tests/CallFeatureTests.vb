@@ -201,7 +201,11 @@ Public Class CallFeatureTests
             b.Tapi.lineForward(-1, False, b.Handle, 1, 0, list.ToInt64, 0, 0, 0)
             b.WaitFor(Function(m) m.hDevice = b.Handle AndAlso m.dwMsg = 0 AndAlso m.p2 = 64)
             b.Tapi.lineGetAddressStatus(False, b.Handle, 0, status.ToInt64)
-            Assert.Equal(1, Host.Int(status, 36))
+            Assert.Equal({1, 96}, {Host.Int(status, 36), Host.Int(status, 4)})
+            ' With room for it, the unconditional forward entry at offset 64 is within the used size.
+            Dim status96 As IntPtr = host.Alloc(96)
+            Assert.Equal(0, b.Tapi.lineGetAddressStatus(False, b.Handle, 0, status96.ToInt64))
+            Assert.Equal({96, 64, 1}, {Host.Int(status96, 8), Host.Int(status96, 44), Host.Int(status96, 64)})
             Dim hCall As Integer = l(0).MakeCall("202")
             l(0).State(hCall, BUSY)
             Assert.Equal(1, host.Server.Connections.Count)

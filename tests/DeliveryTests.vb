@@ -12,8 +12,12 @@ Public Class DeliveryTests
             Assert.Equal(0, tapi.lineInitialize(lph.ToInt64, 0, host.Callback, "Tests", num.ToInt64, False))
             Assert.Equal(1, Host.Int(lph, 0))
             Assert.Equal(4, Host.Int(num, 0))
-            Dim hLine As Integer = host.Open(tapi, 3)
-            host.WaitFor(Function(m) m.hDevice = hLine AndAlso m.dwMsg = LINEDEVSTATE AndAlso m.dwInstance = 103 AndAlso m.p1 = INSERVICE)
+            ' A callback instance with the high bit set comes back whole.
+            Dim hLine As Integer = host.Open(tapi, 3, &H80000003)
+            host.WaitFor(Function(m) m.hDevice = hLine AndAlso m.dwMsg = LINEDEVSTATE AndAlso m.dwInstance = &H80000003UI AndAlso m.p1 = INSERVICE)
+            ' FireEventProc hands QueueMessage's six values to the callback.
+            tapi.FireEventProc(New Object() {hLine, LINEDEVSTATE, 7, INSERVICE, -1, 0})
+            host.WaitFor(Function(m) m.hDevice = hLine AndAlso m.dwInstance = 7 AndAlso m.p2 = &HFFFFFFFFUL)
             tapi.lineShutdown(1)
         End Using
     End Sub
@@ -25,9 +29,9 @@ Public Class DeliveryTests
             Dim params As IntPtr = host.Alloc(32), num As IntPtr = host.Alloc(8), msg As IntPtr = host.Alloc(40)
             Marshal.WriteInt32(params, 12, 2)
             Assert.Equal(0, tapi.lineInitializeEx(False, host.Alloc(8).ToInt64, 0, 0, "Tests", num.ToInt64, host.Alloc(8).ToInt64, params.ToInt64))
-            Dim hLine As Integer = host.Open(tapi, 0)
+            Dim hLine As Integer = host.Open(tapi, 0, &H80000000)
             Assert.Equal(0, tapi.lineGetMessage(1, msg.ToInt64, 5000))
-            Assert.Equal({hLine, LINEDEVSTATE, 100, INSERVICE}, {Host.Int(msg, 0), Host.Int(msg, 4), Host.Int(msg, 8), Host.Int(msg, 16)})
+            Assert.Equal({hLine, LINEDEVSTATE, &H80000000, INSERVICE}, {Host.Int(msg, 0), Host.Int(msg, 4), Host.Int(msg, 8), Host.Int(msg, 16)})
             host.Server.SetDeviceState("201", "OFFLINE")
             host.Server.SetDeviceState("201", "ONLINE")
             Assert.Equal(0, tapi.lineGetMessage(1, msg.ToInt64, 5000))
@@ -46,8 +50,8 @@ Public Class DeliveryTests
                 Dim tapi As Tapi32 = host.Start(CStr(pair(0)), CInt(pair(1)))
                 Dim window = GetType(Tapi32).GetField("m_UseWindow", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
                 Assert.NotEqual(0, CInt(window.GetValue(tapi)))
-                Dim hLine As Integer = host.Open(tapi, 0)
-                host.WaitFor(Function(m) m.hDevice = hLine AndAlso m.dwMsg = LINEDEVSTATE AndAlso m.dwInstance = 100 AndAlso m.p1 = INSERVICE)
+                Dim hLine As Integer = host.Open(tapi, 0, &H80000000)
+                host.WaitFor(Function(m) m.hDevice = hLine AndAlso m.dwMsg = LINEDEVSTATE AndAlso m.dwInstance = &H80000000UI AndAlso m.p1 = INSERVICE)
             End Using
         Next
     End Sub

@@ -49,7 +49,13 @@ Public Class DescribeTests
             Assert.Equal(&H80000042, tapi.lineGetID(False, hLine, 0, 0, 1, p.ToInt64, "tapi/line", 0))
             Assert.Equal(0, tapi.lineGetDevConfig(False, 0, p.ToInt64, "tapi/line"))
             Assert.Equal(0, tapi.lineSetDevConfig(False, 0, p.ToInt64, 0, "tapi/line"))
+            ' The icon's whole handle fills the pointer-sized slot, and the icon is kept.
+            Marshal.WriteInt64(p, -1)
             Assert.Equal(0, tapi.lineGetIcon(False, 0, "tapi/line", p.ToInt64))
+            Dim hIcon As Long = Marshal.ReadInt64(p)
+            Assert.NotEqual(-1L, hIcon >> 32)
+            tapi.lineGetIcon(False, 0, "tapi/line", p.ToInt64)
+            Assert.Equal(hIcon, Marshal.ReadInt64(p))
         End Using
     End Sub
 
@@ -80,10 +86,11 @@ Public Class DescribeTests
             Marshal.WriteInt32(p, 36)
             Assert.Equal(&H8000004D, tapi.lineTranslateAddress(False, 1, 0, &H20001, "0201", 0, 0, p.ToInt64))
 
-            ' The first device's location: country 44, area 4420 less the country code.
+            ' The first device's location: country 44, area 4420 less the country code, each ending
+            ' with its zero in buffers full of X.
             Dim country As IntPtr = host.Alloc(16), city As IntPtr = host.Alloc(16)
-            Marshal.WriteInt64(country, 0)
-            Marshal.WriteInt64(city, 0)
+            Marshal.WriteInt64(country, &H5858585858585858)
+            Marshal.WriteInt64(city, &H5858585858585858)
             Assert.Equal(0, tapi.tapiGetLocationInfo(False, country.ToInt64, city.ToInt64))
             Assert.Equal("44", Marshal.PtrToStringAnsi(country))
             Assert.Equal("20", Marshal.PtrToStringAnsi(city))

@@ -30,4 +30,22 @@ Public Class DeviceTests
             Assert.Equal("Reception", Host.Text(caps, 32))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub Add_FirstDeviceAfterAStartWithoutServer_IsIndexZero()
+        Using host As New Host
+            host.Restart()
+            Dim tapi As Tapi32 = host.Start()
+            Assert.Equal(0, host.NumDevs)
+            ' The server back without devices: MainLoop connects within 30 s and lists none.
+            Dim sData As String = IO.Path.GetTempFileName()
+            IO.File.WriteAllLines(sData, IO.File.ReadAllLines(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UCServer.dat")).Where(Function(s) Not s.StartsWith("DEVICE;")))
+            host.Restart(sData)
+            Dim entities = GetType(Tapi32).GetProperty("m_Entities", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            Assert.True(Host.Until(Function() CType(entities.GetValue(tapi), UCClient.Entities).Count = 0, 40))
+            Assert.Equal(0, tapi.deviceAdd("204", "", "Dan Brown"))
+            host.WaitFor(Function(m) m.hDevice = 0 AndAlso m.dwMsg = 19 AndAlso m.p1 = &H40000000)
+            IO.File.Delete(sData)
+        End Using
+    End Sub
 End Class

@@ -94,7 +94,7 @@ Public Class Host
     ''' <summary>Opens a line, its handle is returned; dwCallbackInstance is the device index + 100 unless given.</summary>
     Public Function Open(tapi As Tapi32, iDevice As Integer, Optional iInstance As Integer = -1) As Integer
         Dim lph As IntPtr = Alloc(8)
-        Assert.Equal(0, tapi.lineOpen(False, 1, iDevice, lph.ToInt64, &H20001, 0, If(iInstance < 0, iDevice + 100, iInstance), 4, 4, 0, 0))
+        Assert.Equal(0, tapi.lineOpen(False, 1, iDevice, lph.ToInt64, &H20001, 0, If(iInstance = -1, iDevice + 100, iInstance), 4, 4, 0, 0))
         Return Marshal.ReadInt32(lph)
     End Function
 

@@ -56,7 +56,7 @@ Friend Class frmHidden
                 ' only while this message is being handled.
                 Marshal.Copy(cdXfer.lpData, EventBuffer, 0, 6)
                 DebugOutput(2, "WndEvent: " & (EventBuffer(0)) & ", Msg: " & EventBuffer(1) & ", Inst: " & EventBuffer(2) & ", P1: " & EventBuffer(3) & ", P2: " & EventBuffer(4) & ", P3: " & EventBuffer(5) & ", ThreadId: " & System.Threading.Thread.CurrentThread.ManagedThreadId)
-                gEventProc.DynamicInvoke(CType(EventBuffer(0), UInteger), CType(EventBuffer(1), UInteger), CType(EventBuffer(2), UInteger), CType(EventBuffer(3), UIntPtr), CType(EventBuffer(4), UIntPtr), CType(EventBuffer(5), UIntPtr))
+                gEventProc.DynamicInvoke(CUInt(EventBuffer(0) And &HFFFFFFFFL), CUInt(EventBuffer(1) And &HFFFFFFFFL), CUInt(EventBuffer(2) And &HFFFFFFFFL), CType(CULng(EventBuffer(3) And &HFFFFFFFFL), UIntPtr), CType(CULng(EventBuffer(4) And &HFFFFFFFFL), UIntPtr), CType(CULng(EventBuffer(5) And &HFFFFFFFFL), UIntPtr))
             End If
 
         Else
