@@ -140,7 +140,7 @@ Start:
 
         ' Conference mode is refused before any handle lookup, so nothing is sent to the server.
         If dwTransferMode = TapiDef.LINETRANSFERMODE_CONFERENCE Then
-            lineCancelTransfer = &H80000048
+            lineCancelTransfer = TapiError.LINEERR_OPERATIONFAILED
             Exit Function
         End If
 
@@ -522,7 +522,7 @@ Start:
         ' An unknown device index returns an error before caller memory is read.
         oDevice = GetDeviceFromDeviceIndex(dwDeviceID)
         If oDevice Is Nothing Then
-            lineGetAddressCaps = &H80000002
+            lineGetAddressCaps = TapiDef.LINEERR_BADDEVICEID
             Exit Function
         End If
         sShortName = CStr(oDevice.Value("ShortName"))

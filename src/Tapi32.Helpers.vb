@@ -590,7 +590,7 @@ NoError:
         DebugOutput(1, "lineAccept: {0}", hCall)
 
         Dim obj As TapiObject = FetchObject(hCall)
-        If obj Is Nothing Then Return &H80000018
+        If obj Is Nothing Then Return LINEERR_INVALCALLHANDLE
 
         _Entity = New dbPacket
 
@@ -614,7 +614,7 @@ NoError:
 
         DebugOutput(1, "lineAddToConference: {0}", hConfCall & "," & hConsultCall)
 
-        Return &H80000049
+        Return ReturnCode.OperationUnavailable
 
     End Function
 
@@ -631,7 +631,7 @@ NoError:
         DebugOutput(1, "lineAnswer: {0}", hCall)
 
         Dim obj As TapiObject = FetchObject(hCall)
-        If obj Is Nothing Then Return &H80000018
+        If obj Is Nothing Then Return LINEERR_INVALCALLHANDLE
 
         _Entity = New dbPacket
 

@@ -108,7 +108,7 @@ Partial Public Class Tapi32
     ' If the list is empty or the first device has no Id, zero devices are reported, but the call
     ' still succeeds.
     If m_DeviceList.Length > 0 AndAlso Len(m_DeviceList(0).Id) > 0 Then
-      If m_Special = specialADP AndAlso m_DeviceList(0).Id = "eeeeeeee-eeee-eeee-eeee-eeeeeeeeeeee" Then Return &H80000049
+      If m_Special = specialADP AndAlso m_DeviceList(0).Id = "eeeeeeee-eeee-eeee-eeee-eeeeeeeeeeee" Then Return ReturnCode.OperationUnavailable
       Marshal.WriteInt32(lpdwNumDevs, m_DeviceList.Length)
       Return 0
     Else
@@ -160,7 +160,7 @@ ErrHandler:
     Dim oDev As TapiObject = FetchObject(hLine)
     Dim oPacket As New dbPacket
 
-    If oDev Is Nothing Then Return &H8000002B
+    If oDev Is Nothing Then Return LINEERR_INVALLINEHANDLE
     If Len(lpszDestAddress) = 0 Then Return &H80000032
 
     ' Both ids are made locally, so the connection object can exist before the server answers.
@@ -334,7 +334,7 @@ ErrHandler:
       lic2 = m_Session.dbMonitor("CONNECTION", CStr("UC-CONN-" & lphNewLine), New dbFilter("DeviceId", oDeviceDef.Id), Nothing, New dbFields("All,Call\All"), New dbOptions("InitialValues"), "IGNORE", Nothing)
     End If
     ' A negative handle means AddObject did not create the line.
-    If lphNewLine < 0 Then Return &H80000048
+    If lphNewLine < 0 Then Return TapiError.LINEERR_OPERATIONFAILED
     ' For TSP, dwCallbackInstance holds the device's TSP handle and is stored on the line.
     If m_Special = specialTSP Then FetchObject(lphNewLine).TspHandle = dwCallbackInstance
 
@@ -373,7 +373,7 @@ ErrHandler:
     Dim oDev As TapiObject = FetchObject(HLine)
     Dim oPacket As New dbPacket
 
-    If oDev Is Nothing Then Return &H8000002B
+    If oDev Is Nothing Then Return LINEERR_INVALLINEHANDLE
     If dwRequestId = -1 Then dwRequestId = GetNextRequestId()
 
     oPacket.Value("Entity") = "DEVICE"

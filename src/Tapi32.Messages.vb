@@ -288,7 +288,7 @@ ErrHandler:
                         ' TSP lines get LINE_CALLSTATE with 1 through their own callback. Other
                         ' modes get OUTOFSERVICE and then REINIT, in that order.
                         If m_Special = specialTSP Then
-                            SendTspLineMessage(TapiObjects(i), LINE_CALLSTATE, 1, 0, 0)
+                            SendTspLineMessage(TapiObjects(i), LINE_CALLSTATE, LINECALLSTATE_IDLE, 0, 0)
                         Else
                             QueueMessage(TapiObjects(i).Handle, LINE_LINEDEVSTATE, TapiObjects(i).LineInstance, LINEDEVSTATE_OUTOFSERVICE, 0, 0)
                             QueueMessage(TapiObjects(i).Handle, LINE_LINEDEVSTATE, TapiObjects(i).LineInstance, LINEDEVSTATE_REINIT, 0, 0)
@@ -303,7 +303,7 @@ ErrHandler:
                             ' is looked up by DeviceId. If none is found, SendTspConnMessage sends
                             ' nothing.
                             thisDev = FetchObject(sDeviceId)
-                            SendTspConnMessage(thisDev, thisConn, LINE_CALLSTATE, 1, 0, 0)
+                            SendTspConnMessage(thisDev, thisConn, LINE_CALLSTATE, LINECALLSTATE_IDLE, 0, 0)
                         ElseIf m_Special = specialADP Then
                             With thisConn
                                 ' ADP sees DISCONNECTED with normal mode before IDLE. The order

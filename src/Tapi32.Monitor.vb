@@ -108,19 +108,19 @@ Partial Public Class Tapi32
                             ' Mid from position 9 skips "UC-CONN" and one separator character,
                             ' e.g. "UC-CONN:42" gives 42. CInt must succeed on the rest.
                             Dim cDemi As TapiObject = FetchObject(CInt(VB.Mid(sMonitorId, 9)))
-                            SendTspConnMessage(cDemi, cLine, TapiDef.LINE_CALLSTATE, 1, 0, 0) ' Idle
+                            SendTspConnMessage(cDemi, cLine, TapiDef.LINE_CALLSTATE, TapiDef.LINECALLSTATE_IDLE, 0, 0)
                         ElseIf (m_Special = specialADP) Then
                             Dim nHandle = cLine.Handle
                             Dim lInstance = cLine.LineInstance
                             ' ADP gets DISCONNECTED before Idle. The constant is used directly
                             ' because TapiCallState maps DISCONNECTED to CONNECTED for ADP.
-                            QueueMessage(nHandle, TapiDef.LINE_CALLSTATE, lInstance, TapiDef.LINECALLSTATE_DISCONNECTED, 1, 0)
-                            QueueMessage(nHandle, TapiDef.LINE_CALLSTATE, lInstance, 1, 0, 0) ' Idle
+                            QueueMessage(nHandle, TapiDef.LINE_CALLSTATE, lInstance, TapiDef.LINECALLSTATE_DISCONNECTED, TapiDef.LINEDISCONNECTMODE_NORMAL, 0)
+                            QueueMessage(nHandle, TapiDef.LINE_CALLSTATE, lInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0)
                         ElseIf (m_Special = specialOak) Then
                             ' Oak gets Idle 1500 ms later instead of at once.
-                            QueueMessageDelay(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, 1, 0, 0, 1500) ' IdleState with some delay, else Oak fails to detect closed sometimes
+                            QueueMessageDelay(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0, 1500) ' IdleState with some delay, else Oak fails to detect closed sometimes
                         Else
-                            QueueMessage(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, 1, 0, 0) ' Idle state
+                            QueueMessage(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0)
                         End If
                     End If
 
@@ -160,10 +160,10 @@ Partial Public Class Tapi32
                                             cLine.oObject.Value("State") = "COMPLETED"
 
                                             If (m_Special = specialOak) Then
-                                                QueueMessageDelay(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, 1, 0, 0, 1500) ' IdleState with some delay, else Oak fails to detect closed sometimes
+                                                QueueMessageDelay(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0, 1500) ' IdleState with some delay, else Oak fails to detect closed sometimes
                                             Else
 
-                                                QueueMessage(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, 1, 0, 0) ' Idle state
+                                                QueueMessage(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0)
                                             End If
                                             ' Clearing cLine makes bStateNew true at ExitSub, so
                                             ' the new call's state is always announced.

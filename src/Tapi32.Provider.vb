@@ -19,7 +19,7 @@ Partial Public Class Tapi32
         Dim oObject As Tapi32.TapiObject
 
         oObject = FetchObject(hCall)
-        If (oObject Is Nothing) Then Return &H80000018
+        If (oObject Is Nothing) Then Return LINEERR_INVALCALLHANDLE
 
         Dim oPacket As New dbPacket
 
@@ -53,7 +53,7 @@ Handler:
         Dim oObject As Tapi32.TapiObject
 
         oObject = FetchObject(HLine)
-        If (oObject Is Nothing) Then Return &H8000002B
+        If (oObject Is Nothing) Then Return LINEERR_INVALLINEHANDLE
 
         oPacket.Value("Entity", Nothing) = "DEVICE"
         oPacket.Value("Command", Nothing) = "AGENTSTATE"
@@ -112,7 +112,7 @@ Handler:
         Dim oObject As Tapi32.TapiObject
 
         oObject = FetchObject(hCall)
-        If (oObject Is Nothing) Then Return &H80000018
+        If (oObject Is Nothing) Then Return LINEERR_INVALCALLHANDLE
 
         Dim sCallInfo As String = ""
         Dim oValues As New dbValues
@@ -192,13 +192,13 @@ Handler:
         Dim oObject, oNew As Tapi32.TapiObject
 
         oObject = FetchObject(hCall)
-        If (oObject Is Nothing) Then Return &H80000018
+        If (oObject Is Nothing) Then Return LINEERR_INVALCALLHANDLE
 
         Dim oDevice As Tapi32.TapiObject
         ' The device is looked up by the DeviceId stored on the connection. A missing device gives
         ' the same code as an unknown line.
         oDevice = FetchObject(oObject.oObject.Value("DeviceId", Nothing).ToString)
-        If (oDevice Is Nothing) Then Return &H8000002B
+        If (oDevice Is Nothing) Then Return LINEERR_INVALLINEHANDLE
 
         Dim sId As String = GetGuid(False)
         Dim sCallId As String = GetGuid(False)
@@ -256,11 +256,11 @@ Handler:
         If (m_Special = specialTSP) Then
             SendDelayedReply(dwRequestId, 0, 0, 0, 0)
 
-            SendTspConnMessage(oDevice, oObject, 2, 8, 0, 0)
+            SendTspConnMessage(oDevice, oObject, LINE_CALLSTATE, LINECALLSTATE_DIALTONE, 0, 0)
         Else
             QueueMessage(0, 12, oDevice.LineInstance, dwRequestId, 0, hConsultCall)
 
-            QueueMessage(hConsultCall, 2, oObject.LineInstance, 8, 0, 0)
+            QueueMessage(hConsultCall, LINE_CALLSTATE, oObject.LineInstance, LINECALLSTATE_DIALTONE, 0, 0)
         End If
 
         ' If after 8 seconds the connection is still exactly CREATING, it is marked COMPLETED
@@ -279,10 +279,10 @@ Handler:
             oObject.oObject.Value("State", Nothing) = "COMPLETED"
 
             If (m_Special = specialTSP) Then
-                SendTspConnMessage(oDevice, oObject, 2, 16384, 1, 0)
-                SendTspConnMessage(oDevice, oObject, 2, 1, 0, 0)
+                SendTspConnMessage(oDevice, oObject, LINE_CALLSTATE, LINECALLSTATE_DISCONNECTED, LINEDISCONNECTMODE_NORMAL, 0)
+                SendTspConnMessage(oDevice, oObject, LINE_CALLSTATE, LINECALLSTATE_IDLE, 0, 0)
             Else
-                QueueMessage(hConsultCall, 2, oObject.LineInstance, 1, 0, 0)
+                QueueMessage(hConsultCall, LINE_CALLSTATE, oObject.LineInstance, LINECALLSTATE_IDLE, 0, 0)
             End If
         End If
 
@@ -409,7 +409,7 @@ Handler:
             ' Offset 4 is dwNeededSize. It is reported 1000 bytes above the real need, so a retry
             ' with that size has room to spare. A need of 60 reports 1060.
             Runtime.InteropServices.Marshal.WriteInt32(lpTranslateOutput + 4, LINETRANSLATEOUTPUT.dwUsedSize + 1000)
-            Return &H8000004D
+            Return LINEERR_STRUCTURETOOSMALL
         End If
 
         Return 0
@@ -427,7 +427,7 @@ Handler:
         Dim oObject As Tapi32.TapiObject
 
         oObject = FetchObject(hCall)
-        If (oObject Is Nothing) Then Return &H80000018
+        If (oObject Is Nothing) Then Return LINEERR_INVALCALLHANDLE
 
         Dim oPacket As New dbPacket
 
@@ -519,7 +519,7 @@ Handler:
         DebugOutput(1, "Unsupported: {0}", sText)
 
         ' Every unsupported entry point returns this one fixed error code after logging its text.
-        Return &H80000049
+        Return ReturnCode.OperationUnavailable
 
     End Function
 
