@@ -378,7 +378,7 @@ Start:
         sCallId = GetHeldId(CStr(oTapiObjectCall.oObject.Value("DeviceId")))
         If Len(sCallId) > 0 Then
             oPacket.Value("ConsultId") = oTapiObjectCall.Id
-            oPacket.Value("Id") = CStr(sCallId)
+            oPacket.Value("Id") = sCallId
 
             ' dbCommand returns a result that is checked here, unlike Send, so the Hangup decision
             ' waits for the server's answer.

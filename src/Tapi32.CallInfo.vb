@@ -7,8 +7,6 @@ Partial Public Class Tapi32
 	' Line Functions
 	' *********************************************************************
 
-	Private d As String
-
 
 	Function lineGetCallInfo(ByVal bWide As Boolean, ByVal hCall As Integer, ByVal lpCallInfo As Long) As Integer
 
@@ -143,7 +141,7 @@ Partial Public Class Tapi32
 				myCallInfo.dwReason = LINECALLREASON.DIRECT
 		End Select
 
-        Select Case CStr(UCase(myPacket.Value("Direction", Nothing)))
+        Select Case UCase(myPacket.Value("Direction", Nothing))
 			Case "O" 'outbound call
 				myCallInfo.dwOrigin = LINECALLORIGIN.OUTBOUND    '=1
 				ConnectedTel = CalledTel

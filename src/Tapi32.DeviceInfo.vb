@@ -23,7 +23,7 @@ Partial Public Class Tapi32
         ' Unknown device indexes are rejected before any caller memory is read.
         Dim dbC As UCClient.dbPacket = GetDeviceFromDeviceIndex(dwDeviceID)
         If dbC Is Nothing Then
-            Return CInt(TapiError.LINEERR_BADDEVICEID)
+            Return TapiError.LINEERR_BADDEVICEID
         End If
         Dim isTelefonBuch As Boolean = False
         Dim lSize As Integer = 0
@@ -116,9 +116,9 @@ Partial Public Class Tapi32
             LineDevCaps.dwTotalSize = lSize
             Dim ToLineParams As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(LineDevCaps))
             Marshal.StructureToPtr(LineDevCaps, ToLineParams, False)
-            CopyMemory(lpLineDevCaps, ToLineParams, CType(LineDevCaps.dwUsedSize, Int32))
+            CopyMemory(lpLineDevCaps, ToLineParams, LineDevCaps.dwUsedSize)
             Marshal.FreeHGlobal(ToLineParams)
-            Return CInt(LINEERR.LINEERR_SUCCESS)
+            Return LINEERR.LINEERR_SUCCESS
         Else
             LineDevCaps.dwTotalSize = lSize
             Dim ToLineParams As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(LineDevCaps))
@@ -129,8 +129,8 @@ Partial Public Class Tapi32
             Marshal.FreeHGlobal(ToLineParams)
             DebugOutput(1, "Structure too small: lineGetDevCaps - Given: {0}, Needed: {1}", lSize, LineDevCaps.dwUsedSize)
             'Needed memory
-            Marshal.WriteInt32(lpLineDevCaps + 4, CInt(LineDevCaps.dwUsedSize + 1000))
-            Return CInt(LINEERR.LINEERR_SUCCESS)
+            Marshal.WriteInt32(lpLineDevCaps + 4, LineDevCaps.dwUsedSize + 1000)
+            Return LINEERR.LINEERR_SUCCESS
         End If
         Exit Function
 
@@ -164,7 +164,7 @@ errlabel:
                               ByVal lpDeviceID As Int64, ByVal lpszDeviceClass As String, ByVal hTargetProcess As Int32) As Int32
         On Error GoTo errlabel
         ' Always reports no device, whatever class or handle is asked for.
-        Return CInt(TapiError.LINEERR_NODEVICE)
+        Return TapiError.LINEERR_NODEVICE
 
 errlabel:
         HandleError("Tapi32.lineGetID", Err)
@@ -175,9 +175,9 @@ errlabel:
         Dim lSize As Integer
         DebugOutput(1, "lineGetLineDevStatus: {0}", hLine & "," & lpLineDevStatus.ToString & IIf(bWide, ",Wide", ",Ansi"))
         Dim TapiObject As TapiObject
-        TapiObject = FetchObject(CType(hLine, Int32))
+        TapiObject = FetchObject(hLine)
         If TapiObject Is Nothing Then
-            Return CInt(TapiError.LINEERR_INVALLINEHANDLE)
+            Return TapiError.LINEERR_INVALLINEHANDLE
         End If
         If (lpLineDevStatus <> 0) Then
             lSize = Marshal.ReadInt32(lpLineDevStatus)
@@ -204,12 +204,12 @@ errlabel:
             Marshal.StructureToPtr(LineDevStatus, ToLineParams, False)
             CopyMemory(lpLineDevStatus, ToLineParams, LineDevStatus.dwUsedSize)
             Marshal.FreeHGlobal(ToLineParams)
-            Return CInt(LINEERR.LINEERR_SUCCESS)
+            Return LINEERR.LINEERR_SUCCESS
         Else
             DebugOutput(1, "Structure too small: lineGetLineDevStatus - Given: {0}, Needed: {1}", lSize, LineDevStatus.dwUsedSize)
             'Needed memory
-            Marshal.WriteInt32(lpLineDevStatus + 4, CInt(LineDevStatus.dwUsedSize + 1000))
-            Return CInt(TapiError.LINEERR_STRUCTURETOOSMALL)
+            Marshal.WriteInt32(lpLineDevStatus + 4, LineDevStatus.dwUsedSize + 1000)
+            Return TapiError.LINEERR_STRUCTURETOOSMALL
         End If
         Exit Function
 
@@ -230,7 +230,7 @@ errlabel:
         End If
         SyncLock m_Messages.SyncRoot
             If m_Messages.Count = 0 Then
-                Return CInt(TapiError.LINEERR_OPERATIONFAILED)
+                Return TapiError.LINEERR_OPERATIONFAILED
             Else
                 lm = m_Messages.Dequeue
                 ' The event is reset inside the lock, only after the last message is taken, so the
@@ -242,7 +242,7 @@ errlabel:
         End SyncLock
 
         If lm Is Nothing Then
-            Return CInt(TapiError.LINEERR_OPERATIONFAILED)
+            Return TapiError.LINEERR_OPERATIONFAILED
         End If
         ' lpLineMessage is written without a zero check, so the caller must pass a writable
         ' LINEMESSAGE buffer.
@@ -261,7 +261,7 @@ errlabel:
             Marshal.WriteInt32(lpLineMessage + 4 * 4, CInt(lm.dwParam2))
             Marshal.WriteInt32(lpLineMessage + 5 * 4, CInt(lm.dwParam3))
         End If
-        Return CInt(TapiError.LINEERR_SUCCESS)
+        Return TapiError.LINEERR_SUCCESS
 
 errlabel:
         HandleError("Tapi32.lineGetMessage", Err)
@@ -277,7 +277,7 @@ errlabel:
         End If
 
         ' Only the 28-byte header is returned; the call list is always empty.
-        LineCallList.dwUsedSize = 28 + 0
+        LineCallList.dwUsedSize = 28
         LineCallList.dwNeededSize = LineCallList.dwUsedSize
         LineCallList.dwCallsNumEntries = 0
         LineCallList.dwCallsSize = 0
@@ -288,12 +288,12 @@ errlabel:
             Marshal.StructureToPtr(LineCallList, ToLineParams, False)
             CopyMemory(lpCallList, ToLineParams, LineCallList.dwUsedSize)
             Marshal.FreeHGlobal(ToLineParams)
-            Return CInt(LINEERR.LINEERR_SUCCESS)
+            Return LINEERR.LINEERR_SUCCESS
         Else
             DebugOutput(1, "Structure too small: lineGetNewCalls - Given: {0}, Needed: {1}", lSize, LineCallList.dwUsedSize)
             'Needed memory
-            Marshal.WriteInt32(lpCallList + 4, CInt(LineCallList.dwUsedSize + 1000))
-            Return CInt(TapiError.LINEERR_STRUCTURETOOSMALL)
+            Marshal.WriteInt32(lpCallList + 4, LineCallList.dwUsedSize + 1000)
+            Return TapiError.LINEERR_STRUCTURETOOSMALL
         End If
         Exit Function
 
@@ -336,7 +336,7 @@ errlabel:
             ltc.dwTollPrefixListSize = nNeededMemory
             ltc.dwCountryID = &H2C
             ltc.dwOptions = 0
-            ltc.dwCancelCallWaitingOffset = AddNextData(bWide, ltc.mem, nMemoryPos, nNeededMemory, "", 999) + +&H70
+            ltc.dwCancelCallWaitingOffset = AddNextData(bWide, ltc.mem, nMemoryPos, nNeededMemory, "", 999) + &H70
             ltc.dwCancelCallWaitingSize = nNeededMemory
             ltc.dwLocationListOffset = &H2C
             ltc.dwLocationListSize = &H44
@@ -351,12 +351,12 @@ errlabel:
             Marshal.StructureToPtr(ltc, ToLineParams, False)
             CopyMemory(lpTranslateCaps, ToLineParams, ltc.dwUsedSize)
             Marshal.FreeHGlobal(ToLineParams)
-            Return CInt(LINEERR.LINEERR_SUCCESS)
+            Return LINEERR.LINEERR_SUCCESS
         Else
             DebugOutput(1, "Structure too small: lineGetTranslateCaps - Given: {0}, Needed: {1}", lSize, ltc.dwUsedSize)
             'Needed memory
             Marshal.WriteInt32(lpTranslateCaps + 4, ltc.dwUsedSize + 1000)
-            Return CInt(TapiError.LINEERR_STRUCTURETOOSMALL)
+            Return TapiError.LINEERR_STRUCTURETOOSMALL
         End If
 
 errlabel:
@@ -390,7 +390,7 @@ errlabel:
             Marshal.StructureToPtr(pl, ToLineParams, False)
             CopyMemory(lpProviderList, ToLineParams, pl.dwUsedSize)
             Marshal.FreeHGlobal(ToLineParams)
-            Return CInt(LINEERR.LINEERR_SUCCESS)
+            Return LINEERR.LINEERR_SUCCESS
         Else
             ' The too-small path still copies what fits and returns success, like lineGetDevCaps.
             pl.dwTotalSize = lSize
@@ -400,10 +400,10 @@ errlabel:
             Marshal.FreeHGlobal(ToLineParams)
             DebugOutput(1, "Structure too small: lineGetProviderList - Given: {0}, Needed: {1}", lSize, pl.dwUsedSize)
             'Needed memory
-            Marshal.WriteInt32(lpProviderList + 4, CInt(pl.dwUsedSize + 1000))
-            Return CInt(LINEERR.LINEERR_SUCCESS)
+            Marshal.WriteInt32(lpProviderList + 4, pl.dwUsedSize + 1000)
+            Return LINEERR.LINEERR_SUCCESS
         End If
-        Return CInt(LINEERR.LINEERR_SUCCESS)
+        Return LINEERR.LINEERR_SUCCESS
 
 errlabel:
         HandleError("Tapi32.lineGetProviderList", Err)
@@ -413,9 +413,9 @@ errlabel:
         On Error GoTo errlabel
         DebugOutput(1, "lineHold: {0}", hCall)
         Dim tobj As TapiObject
-        tobj = FetchObject(CInt(hCall))
+        tobj = FetchObject(hCall)
         If tobj Is Nothing Then
-            Return CInt(TapiError.LINEERR_INVALCALLHANDLE)
+            Return TapiError.LINEERR_INVALCALLHANDLE
         End If
         Dim dbH As New UCClient.dbPacket
         ' A request ID of -1 means none was supplied, so a fresh one is taken before the reply is

@@ -578,7 +578,6 @@ NoError:
 
 
     Function lineAccept(dwRequestId As Integer, hCall As Integer) As Integer
-        Dim _Entity As dbPacket
 
         On Error GoTo Failed
         GoTo NoError
@@ -591,9 +590,6 @@ NoError:
 
         Dim obj As TapiObject = FetchObject(hCall)
         If obj Is Nothing Then Return LINEERR_INVALCALLHANDLE
-
-        _Entity = New dbPacket
-
 
         If dwRequestId = -1 Then dwRequestId = GetNextRequestId()
 

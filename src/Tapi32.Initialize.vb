@@ -97,8 +97,7 @@ Partial Public Class Tapi32
       If lpfnCallback = 0 Then
         gEventProc = Nothing
       Else
-        Dim DebugProc As Interfaces.MasterLineEvent_Delegate64 = Marshal.GetDelegateForFunctionPointer(New IntPtr(lpfnCallback), GetType(Interfaces.MasterLineEvent_Delegate64))
-        gEventProc = DebugProc
+        gEventProc = Marshal.GetDelegateForFunctionPointer(New IntPtr(lpfnCallback), GetType(Interfaces.MasterLineEvent_Delegate64))
       End If
     Else
       DebugOutput(1, "lineInitialize2: {0}", ProcessName & ":" & lphLineApp.ToString & "," & hInstance & "," & lpfnCallback.ToString & "," & lpszAppName & "," & lpdwNumDevs.ToString &
@@ -223,7 +222,6 @@ ErrHandler:
     oConnection = FetchObject(lphConsultCall)
     ' If the connection was removed in the meantime, there is nothing to clean up.
     If oConnection Is Nothing Then Exit Sub
-    Dim lphLine As Integer = oConnection.LineInstance
 
     If oConnection.oObject.Value("State") = "CREATING" Then
       oConnection.oObject.Value("State") = "COMPLETED"
@@ -323,15 +321,14 @@ ErrHandler:
       lphNewLine = AddObject("Line", oDeviceDef, -1, dwDeviceID, dwCallbackInstance, EventProc)
     End If
 
-    Dim lic2 As dbResult
     ' AM watches only connections and does not ask for initial values. Other applications also
     ' watch the device state and receive the current values.
     If m_Special = specialAM Then
       ' Monitor names include the line handle, so each open line gets its own subscription.
-      lic2 = m_Session.dbMonitor("CONNECTION", CStr("UC-CONN-" & lphNewLine), New dbFilter("DeviceId", oDeviceDef.Id), Nothing, New dbFields("All,Call\All"), Nothing, "IGNORE", Nothing)
+      m_Session.dbMonitor("CONNECTION", "UC-CONN-" & lphNewLine, New dbFilter("DeviceId", oDeviceDef.Id), Nothing, New dbFields("All,Call\All"), Nothing, "IGNORE", Nothing)
     Else
-      lic2 = m_Session.dbMonitor("DEVICE", CStr("UC-DEV-" & lphNewLine), New dbFilter("Id", oDeviceDef.Id), Nothing, New dbFields("State"), New dbOptions("InitialValues"), "IGNORE", Nothing)
-      lic2 = m_Session.dbMonitor("CONNECTION", CStr("UC-CONN-" & lphNewLine), New dbFilter("DeviceId", oDeviceDef.Id), Nothing, New dbFields("All,Call\All"), New dbOptions("InitialValues"), "IGNORE", Nothing)
+      m_Session.dbMonitor("DEVICE", "UC-DEV-" & lphNewLine, New dbFilter("Id", oDeviceDef.Id), Nothing, New dbFields("State"), New dbOptions("InitialValues"), "IGNORE", Nothing)
+      m_Session.dbMonitor("CONNECTION", "UC-CONN-" & lphNewLine, New dbFilter("DeviceId", oDeviceDef.Id), Nothing, New dbFields("All,Call\All"), New dbOptions("InitialValues"), "IGNORE", Nothing)
     End If
     ' A negative handle means AddObject did not create the line.
     If lphNewLine < 0 Then Return TapiError.LINEERR_OPERATIONFAILED

@@ -39,7 +39,7 @@ Partial Public Class Tapi32
             If iOffset >= iMax Then
                 Exit For
             End If
-            mem(iOffset) = CChar(Mid(sText, i, 1))
+            mem(iOffset) = Mid(sText, i, 1)
             iOffset += 1
             iSize += 1
             If bWide Then
@@ -212,8 +212,7 @@ ErrHandler:
         End If
 
         If (m_UseWindow <> 0) Then
-            Dim _CopyData As CopyData
-            _CopyData = New CopyData
+            Dim _CopyData As New CopyData
 
             ia(0) = hDevice
             ia(1) = iMessage

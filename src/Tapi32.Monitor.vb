@@ -110,12 +110,10 @@ Partial Public Class Tapi32
                             Dim cDemi As TapiObject = FetchObject(CInt(VB.Mid(sMonitorId, 9)))
                             SendTspConnMessage(cDemi, cLine, TapiDef.LINE_CALLSTATE, TapiDef.LINECALLSTATE_IDLE, 0, 0)
                         ElseIf (m_Special = specialADP) Then
-                            Dim nHandle = cLine.Handle
-                            Dim lInstance = cLine.LineInstance
                             ' ADP gets DISCONNECTED before Idle. The constant is used directly
                             ' because TapiCallState maps DISCONNECTED to CONNECTED for ADP.
-                            QueueMessage(nHandle, TapiDef.LINE_CALLSTATE, lInstance, TapiDef.LINECALLSTATE_DISCONNECTED, TapiDef.LINEDISCONNECTMODE_NORMAL, 0)
-                            QueueMessage(nHandle, TapiDef.LINE_CALLSTATE, lInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0)
+                            QueueMessage(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, TapiDef.LINECALLSTATE_DISCONNECTED, TapiDef.LINEDISCONNECTMODE_NORMAL, 0)
+                            QueueMessage(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0)
                         ElseIf (m_Special = specialOak) Then
                             ' Oak gets Idle 1500 ms later instead of at once.
                             QueueMessageDelay(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0, 1500) ' IdleState with some delay, else Oak fails to detect closed sometimes

@@ -271,10 +271,6 @@ Handler:
         oObject = FetchObject(hConsultCall)
         If (oObject Is Nothing) Then Return
 
-        Dim iTapiHandle As Integer
-
-        iTapiHandle = oObject.LineInstance
-
         If (oObject.oObject.Value("State", Nothing) = "CREATING") Then
             oObject.oObject.Value("State", Nothing) = "COMPLETED"
 

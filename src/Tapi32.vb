@@ -178,8 +178,6 @@ lNext:
             ' as its Name.
             m_Entities = New Entities
             Dim cEntity As New dbPacket("Entity")
-
-            cEntity = New dbPacket("Entity")
             cEntity.Value("Id", Nothing) = "eeeeeeee-eeee-eeee-eeee-eeeeeeeeeeee"
             cEntity.Value("ShortName", Nothing) = "###"
             cEntity.Value("Name", Nothing) = cRes.ErrorText
@@ -337,7 +335,7 @@ lNext:
         Dim sId As String = xPacket.Id
         Dim iInd As Integer
         Dim iNew As Integer = -1
-        Dim [cObj] As TapiObject
+        Dim cTapiObject As TapiObject
         SyncLock m_ObjectsSync
             ' Line objects always get a new slot at the end of the array, because the free-spot
             ' search below only runs for other types. A call whose Id is already tracked and not
@@ -369,7 +367,7 @@ lNext:
                 ReDim Preserve TapiObjects(iNew + 1)
             End If
             'add new one
-            [cObj] = New TapiObject
+            cTapiObject = New TapiObject
 
             If sType = "Line" Then
                 m_NextLineHandle += 1
@@ -378,7 +376,7 @@ lNext:
                 If m_NextLineHandle >= &H5FFF Then
                     m_NextLineHandle = &H1000
                 End If
-                [cObj].Handle = m_NextLineHandle
+                cTapiObject.Handle = m_NextLineHandle
             Else
                 m_NextCallHandle += 1
                 ' Likewise &HFFFF is never handed out. After &HFFFE the next call handle is
@@ -386,18 +384,18 @@ lNext:
                 If m_NextCallHandle >= &HFFFF Then
                     m_NextCallHandle = &H6000
                 End If
-                [cObj].Handle = m_NextCallHandle
+                cTapiObject.Handle = m_NextCallHandle
             End If
-            [cObj].Type = sType
-            [cObj].Id = sId
-            [cObj].LineHandle = iLineHandle
-            [cObj].LineIndex = iLineIndex
-            [cObj].LineInstance = iLineInstance
-            [cObj].oObject = xPacket
-            [cObj].EventProc = EventProc
-            TapiObjects(iNew) = [cObj]
+            cTapiObject.Type = sType
+            cTapiObject.Id = sId
+            cTapiObject.LineHandle = iLineHandle
+            cTapiObject.LineIndex = iLineIndex
+            cTapiObject.LineInstance = iLineInstance
+            cTapiObject.oObject = xPacket
+            cTapiObject.EventProc = EventProc
+            TapiObjects(iNew) = cTapiObject
 
-            Return [cObj].Handle
+            Return cTapiObject.Handle
         End SyncLock
 
         Return -1
