@@ -6,11 +6,7 @@ Imports Microsoft.Win32
 
 Partial Public Class Tapi32
 
-#Region "VB4 to VB6 Conversions"
-
     Private Const specialAcquaint As String = "Acquaint"
-
-#End Region
 
     Function lineBlindTransfer(ByVal dwRequestId As Integer, ByVal bWide As Boolean, ByVal hCall As Integer, ByVal lpszDestAddress As String, ByVal dwCountryCode As Integer) As Integer
         ' Any runtime error is logged by HandleError, and Resume Next then continues with the

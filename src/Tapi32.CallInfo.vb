@@ -17,12 +17,12 @@ Partial Public Class Tapi32
 
 		Call DebugOutput(DebugLevel.Elements, "lineGetCallInfo: {0}", hCall & "," & lpCallInfo.ToString & IIf(bWide, ",Wide", ",Ansi"))
 
-		Dim myMadre As TapiObject
-		Dim myPacket, FirstCaller As dbPacket
+		Dim myCall As TapiObject
+		Dim myPacket, myDevice As dbPacket
 		Dim CalledName, CalledTel, CallerName, CallerTel As String
-		myMadre = FetchObject(hCall)
-		If myMadre Is Nothing Then Return ReturnCode.LineBadLineHandle
-		myPacket = myMadre.oObject
+		myCall = FetchObject(hCall)
+		If myCall Is Nothing Then Return ReturnCode.LineBadLineHandle
+		myPacket = myCall.oObject
 		If myPacket Is Nothing Then
 			Return ReturnCode.OperationUnavailable
 		End If
@@ -41,35 +41,35 @@ Partial Public Class Tapi32
 		End If
 		Dim targetTel As String = myPacket.Value("Contact\Tel", Nothing)
 		Dim targetDisplayName As String = myPacket.Value("Contact\DisplayName", Nothing)
-		Dim i1, i2, i3 As String
+		Dim sInternationalAccess, sStdAccess, sCountryCode As String
 		If m_Special = specialDivalto Then
 			' Only Divalto rewrites numbers into "+" form. The prefixes come from the location of
 			' the device's entity, and no rewrite happens when that location is not in gLocations.
-			FirstCaller = m_Entities.Item(myPacket.Value("DeviceId", Nothing))
-			Dim ident As Integer = FirstCaller.Value("Equipment\LocationAreaId", 0)
+			myDevice = m_Entities.Item(myPacket.Value("DeviceId", Nothing))
+			Dim ident As Integer = myDevice.Value("Equipment\LocationAreaId", 0)
 			Dim myLocation As dbPacket = gLocations.SubPacket("Loc" & ident, False)
 			If myLocation IsNot Nothing Then
-				i1 = myLocation.Value("Country\InternationalAccess", "x")
-				i2 = myLocation.Value("Country\StdAccess", "x")
-				i3 = myLocation.Value("Country\Code", "x")
+				sInternationalAccess = myLocation.Value("Country\InternationalAccess", "x")
+				sStdAccess = myLocation.Value("Country\StdAccess", "x")
+				sCountryCode = myLocation.Value("Country\Code", "x")
 				' Check the international access prefix before the national one, because it may
 				' begin with the national prefix. With a location giving "00", "0" and "33",
 				' "0033123" becomes "+33123" and "0123" becomes "+33123". A missing country field
 				' defaults to "x", so no rewrite happens.
-				If Left(CallerTel, Len(i1)) = i1 Then
-					CallerTel = "+" & Mid(CallerTel, Len(i1) + 1)
-				ElseIf Left(CallerTel, Len(i2)) = i2 Then
-					CallerTel = "+" & i3 & Mid(CallerTel, Len(i2) + 1)
+				If Left(CallerTel, Len(sInternationalAccess)) = sInternationalAccess Then
+					CallerTel = "+" & Mid(CallerTel, Len(sInternationalAccess) + 1)
+				ElseIf Left(CallerTel, Len(sStdAccess)) = sStdAccess Then
+					CallerTel = "+" & sCountryCode & Mid(CallerTel, Len(sStdAccess) + 1)
 				End If
-				If Left(CalledTel, Len(i1)) = i1 Then
-					CalledTel = "+" & Mid(CalledTel, Len(i1) + 1)
-				ElseIf Left(CalledTel, Len(i2)) = i2 Then
-					CalledTel = "+" & i3 & Mid(CalledTel, Len(i2) + 1)
+				If Left(CalledTel, Len(sInternationalAccess)) = sInternationalAccess Then
+					CalledTel = "+" & Mid(CalledTel, Len(sInternationalAccess) + 1)
+				ElseIf Left(CalledTel, Len(sStdAccess)) = sStdAccess Then
+					CalledTel = "+" & sCountryCode & Mid(CalledTel, Len(sStdAccess) + 1)
 				End If
-				If Left(targetTel, Len(i1)) = i1 Then
-					targetTel = "+" & Mid(targetTel, Len(i1) + 1)
-				ElseIf Left(targetTel, Len(i2)) = i2 Then
-					targetTel = "+" & i3 & Mid(targetTel, Len(i2) + 1)
+				If Left(targetTel, Len(sInternationalAccess)) = sInternationalAccess Then
+					targetTel = "+" & Mid(targetTel, Len(sInternationalAccess) + 1)
+				ElseIf Left(targetTel, Len(sStdAccess)) = sStdAccess Then
+					targetTel = "+" & sCountryCode & Mid(targetTel, Len(sStdAccess) + 1)
 				End If
 			End If
 		End If
@@ -204,8 +204,8 @@ Partial Public Class Tapi32
 		End If
 
 		myCallInfo.dwMediaMode = LINEMEDIAMODE.interactivevoice
-		myCallInfo.HLine = myMadre.LineHandle
-		myCallInfo.dwLineDeviceID = myMadre.LineIndex
+		myCallInfo.HLine = myCall.LineHandle
+		myCallInfo.dwLineDeviceID = myCall.LineIndex
 		myCallInfo.dwBearerMode = LINEBEARERMODE.VOICE
 
 		' Used and needed size cover the fixed 344 bytes plus all variable data appended so far.
@@ -255,10 +255,10 @@ handler:
 
 		Call DebugOutput(DebugLevel.Elements, "lineGetCallStatus: {0}", hCall & "," & lpCallStatus.ToString)
 		Call DebugOutput(DebugLevel.Elements, "lineGetCallStatusFetchB: {0}", hCall & "," & lpCallStatus.ToString)
-		Dim myMadre As TapiObject = FetchObject(hCall)
+		Dim myCall As TapiObject = FetchObject(hCall)
 		Call DebugOutput(DebugLevel.Elements, "lineGetCallStatusFetchE: {0}", hCall & "," & lpCallStatus.ToString)
-		If myMadre Is Nothing Then Return ReturnCode.LineBadLineHandle
-		If myMadre.oObject Is Nothing Then Return ReturnCode.OperationUnavailable
+		If myCall Is Nothing Then Return ReturnCode.LineBadLineHandle
+		If myCall.oObject Is Nothing Then Return ReturnCode.OperationUnavailable
 
 		If lpCallStatus <> 0 Then
 			lCbSize = Marshal.ReadInt32(lpCallStatus)
@@ -267,8 +267,8 @@ handler:
 		Dim myCallStatus As LINECALLSTATUS
 		myCallStatus.dwCallPrivilege = LINECALLPRIVILEGE.OWNER Or LINECALLPRIVILEGE.MONITOR
 		' The state is read twice, once for the call state and once for the features.
-		myCallStatus.dwCallState = TapiCallState(CStr(myMadre.oObject.Value("State", Nothing)))
-		myCallStatus.dwCallFeatures = TapiCallFeatures(CStr(myMadre.oObject.Value("State", Nothing))) 'lineAddressFeature: haven't found another way...
+		myCallStatus.dwCallState = TapiCallState(CStr(myCall.oObject.Value("State", Nothing)))
+		myCallStatus.dwCallFeatures = TapiCallFeatures(CStr(myCall.oObject.Value("State", Nothing))) 'lineAddressFeature: haven't found another way...
 		myCallStatus.dwCallStateMode = LINECALLSTATEMODE.SPECIFIC 'voxy doesn't work with idle state
 		' No variable data follows, so the size is always the fixed 36 bytes.
 		myCallStatus.dwUsedSize = 36

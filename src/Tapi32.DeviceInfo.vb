@@ -21,8 +21,8 @@ Partial Public Class Tapi32
         Dim lNeededMemory As Integer
         DebugOutput (1, "lineGetDevCaps: {0}", hLineApp & "," & dwDeviceID & "," & dwAPIVersion & "," & dwExtVersion & "," & lpLineDevCaps.ToString & IIf(bWide, ",Wide", ",Ansi"))
         ' Unknown device indexes are rejected before any caller memory is read.
-        Dim dbC As UCClient.dbPacket = GetDeviceFromDeviceIndex(dwDeviceID)
-        If dbC Is Nothing Then
+        Dim oDevice As UCClient.dbPacket = GetDeviceFromDeviceIndex(dwDeviceID)
+        If oDevice Is Nothing Then
             Return TapiError.LINEERR_BADDEVICEID
         End If
         Dim isTelefonBuch As Boolean = False
@@ -34,31 +34,31 @@ Partial Public Class Tapi32
         Dim LineDevCaps As New LINEDEVCAPS
         ' New Char(400) holds 401 characters of variable data after the fixed fields.
         LineDevCaps.mem = New Char(400) {}
-        Dim sName As String = dbC.Value("Name")
+        Dim sName As String = oDevice.Value("Name")
         Dim sDepartment As String = "Unified Communications"
-        Dim sSwitchName As String = dbC.Value("Equipment\PBXFullType", "UC Tapi")
+        Dim sSwitchName As String = oDevice.Value("Equipment\PBXFullType", "UC Tapi")
         Dim nMemoryPos As Integer = 0
         ' "Hosted" anywhere in the options, matched case-insensitively, overrides every m_Special
         ' rule for the name and department.
         If InStr(m_SpecialOptions, "Hosted", vbTextCompare) > 0 Then
-            sDepartment = dbC.Value("Department")
+            sDepartment = oDevice.Value("Department")
         Else
             Select Case m_Special
                 Case specialAM, specialADP, specialNcall, specialEAP
-                    sDepartment = dbC.Value("Equipment\Name")
-                    sName = dbC.Value("ShortName")
+                    sDepartment = oDevice.Value("Equipment\Name")
+                    sName = oDevice.Value("ShortName")
                 Case specialSingular
                     sDepartment = "Avaya"
                 Case Else
                     If m_SpecialNumberName Then
-                        sDepartment = dbC.Value("Equipment\Name")
-                        sName = dbC.Value("ShortName")
+                        sDepartment = oDevice.Value("Equipment\Name")
+                        sName = oDevice.Value("ShortName")
                     Else
                         Select Case m_Special
                             Case specialRander
                                 ' Pads with zeros and keeps the last four characters, e.g. "42"
                                 ' gives "EXT0042" and "123456" gives "EXT3456".
-                                sName = "EXT" & Right("0000" & dbC.Value("ShortName"), 4)
+                                sName = "EXT" & Right("0000" & oDevice.Value("ShortName"), 4)
                         End Select
                     End If
             End Select
@@ -66,7 +66,7 @@ Partial Public Class Tapi32
 
         ' Permanent line ID is the numeric value of ShortName modulo 1,000,000, e.g. "1234567"
         ' gives 234567, so extensions that differ only above six digits share an ID.
-        LineDevCaps.dwPermanentLineID = CInt(Val(dbC.Value("ShortName")) Mod 1000000I)
+        LineDevCaps.dwPermanentLineID = CInt(Val(oDevice.Value("ShortName")) Mod 1000000I)
         LineDevCaps.dwStringFormat = IIf(bWide, StringFormat.STRINGFORMAT_UNICODE, StringFormat.STRINGFORMAT_ASCII)
         LineDevCaps.dwAddressModes = LINEADDRESSMODE.LINEADDRESSMODE_ADDRESSID Or LINEADDRESSMODE.LINEADDRESSMODE_DIALABLEADDR
         LineDevCaps.dwBearerModes = LINEBEARERMODE.LINEBEARERMODE_VOICE
@@ -174,9 +174,9 @@ errlabel:
         On Error GoTo errlabel
         Dim lSize As Integer
         DebugOutput(1, "lineGetLineDevStatus: {0}", hLine & "," & lpLineDevStatus.ToString & IIf(bWide, ",Wide", ",Ansi"))
-        Dim TapiObject As TapiObject
-        TapiObject = FetchObject(hLine)
-        If TapiObject Is Nothing Then
+        Dim oTapiObjectLine As TapiObject
+        oTapiObjectLine = FetchObject(hLine)
+        If oTapiObjectLine Is Nothing Then
             Return TapiError.LINEERR_INVALLINEHANDLE
         End If
         If (lpLineDevStatus <> 0) Then
@@ -192,7 +192,7 @@ errlabel:
         LineDevStatus.dwUsedSize = &H1DC
         ' These states, including an empty state, leave dwDevStatusFlags at zero; any other value,
         ' known or not, sets &H44.
-        Select Case UCase(TapiObject.oObject.Value("State"))
+        Select Case UCase(oTapiObjectLine.oObject.Value("State"))
             Case "OFFLINE", "NOMONITOR", "NOLICENSE", "FAILED", "UNKNOWN", ""
             Case Else
                 LineDevStatus.dwDevStatusFlags = &H44
@@ -412,25 +412,25 @@ errlabel:
     Public Function lineHold(ByVal dwRequestId As Int32, ByVal hCall As Int32) As Int32
         On Error GoTo errlabel
         DebugOutput(1, "lineHold: {0}", hCall)
-        Dim tobj As TapiObject
-        tobj = FetchObject(hCall)
-        If tobj Is Nothing Then
+        Dim oTapiObjectCall As TapiObject
+        oTapiObjectCall = FetchObject(hCall)
+        If oTapiObjectCall Is Nothing Then
             Return TapiError.LINEERR_INVALCALLHANDLE
         End If
-        Dim dbH As New UCClient.dbPacket
+        Dim oPacket As New UCClient.dbPacket
         ' A request ID of -1 means none was supplied, so a fresh one is taken before the reply is
         ' queued.
         If dwRequestId = -1 Then
             dwRequestId = CInt(GetNextRequestId())
         End If
-        dbH.Value("Entity") = "CONNECTION"
-        dbH.Value("Command") = "Hold"
-        dbH.Value("Id") = tobj.Id
+        oPacket.Value("Entity") = "CONNECTION"
+        oPacket.Value("Command") = "Hold"
+        oPacket.Value("Id") = oTapiObjectCall.Id
         ' The hold command goes to the server before the reply is queued, and the reply always
         ' carries result 0.
-        m_Session.Send(dbH)
+        m_Session.Send(oPacket)
 
-        SendDelayedReply(dwRequestId, tobj.LineInstance, dwRequestId, 0, 0)
+        SendDelayedReply(dwRequestId, oTapiObjectCall.LineInstance, dwRequestId, 0, 0)
         ' The request ID is returned at once; completion is reported later through the queued
         ' reply.
         Return dwRequestId

@@ -168,11 +168,11 @@ ErrHandler:
 
     DebugOutput(1, "lineMakeCall-oDev: {0}", oDev.Handle & ",Id=" & oDev.Id & ",LH=" & oDev.LineHandle & ",LInd=" & oDev.LineIndex & ",LInst=" & oDev.LineInstance & ",Ty=" & oDev.Type &
                                              ",Dest=" & lpszDestAddress)
-    Dim lphConsultCall As Integer = AddObject("Connection", New dbPacket("Connection", "Id=" & ConnID & ",State=CREATING,CallId=" & CallID & ",DeviceId=" & oDev.Id), oDev.Handle, oDev.LineIndex, oDev.LineInstance, Nothing)
+    Dim hNewCall As Integer = AddObject("Connection", New dbPacket("Connection", "Id=" & ConnID & ",State=CREATING,CallId=" & CallID & ",DeviceId=" & oDev.Id), oDev.Handle, oDev.LineIndex, oDev.LineInstance, Nothing)
     ' A request id of -1 means the caller supplied none, so a new one is allocated.
     If dwRequestId = -1 Then dwRequestId = GetNextRequestId()
 
-    If m_Special = specialTSP Then FetchObject(lphConsultCall).TspHandle = htCall
+    If m_Special = specialTSP Then FetchObject(hNewCall).TspHandle = htCall
 
     If m_Special = specialDivalto Then
       ' Numbers longer than 6 characters get a leading "+" when they lack one, e.g. "441234567"
@@ -191,13 +191,13 @@ ErrHandler:
     Else
       m_Session.Send(oPacket)
     End If
-    Marshal.WriteInt32(lphCall, lphConsultCall)
+    Marshal.WriteInt32(lphCall, hNewCall)
     ' The request is reported as complete straight away, before the server confirms the call.
-    SendDelayedReply(dwRequestId, oDev.LineInstance, dwRequestId, 0, lphConsultCall)
+    SendDelayedReply(dwRequestId, oDev.LineInstance, dwRequestId, 0, hNewCall)
 
     ' This starts a background check that cleans up the call if the server never moves it past
     ' CREATING.
-    ThreadPool.QueueUserWorkItem(AddressOf lineMakeCall2, New Object() {dwRequestId, lphConsultCall})
+    ThreadPool.QueueUserWorkItem(AddressOf lineMakeCall_Async, New Object() {dwRequestId, hNewCall})
 
     DebugOutput(1, "lineMakeCall-result: {0}", dwRequestId)
     Return dwRequestId
@@ -208,18 +208,18 @@ ErrHandler:
     Resume Next
   End Function
 
-  Public Sub lineMakeCall2(state As Object)
+  Public Sub lineMakeCall_Async(state As Object)
     On Error GoTo ErrHandler
 
     Dim DwRequestId As Integer = state(0)
-    Dim lphConsultCall As Integer = state(1)
+    Dim hNewCall As Integer = state(1)
     Dim oConnection As TapiObject
     Dim oDev As TapiObject
 
     ' The connection gets 8 seconds. If its state still reads CREATING after that, the call is
     ' reported as disconnected and then idle, in that order.
     Thread.Sleep(8000)
-    oConnection = FetchObject(lphConsultCall)
+    oConnection = FetchObject(hNewCall)
     ' If the connection was removed in the meantime, there is nothing to clean up.
     If oConnection Is Nothing Then Exit Sub
 
@@ -233,14 +233,14 @@ ErrHandler:
         SendTspConnMessage(oDev, oConnection, LINE_CALLSTATE, LINECALLSTATE_DISCONNECTED, LINEDISCONNECTMODE_NORMAL, 0)
         SendTspConnMessage(oDev, oConnection, LINE_CALLSTATE, LINECALLSTATE_IDLE, 0, 0)
       Else
-        QueueMessage(lphConsultCall, LINE_CALLSTATE, oConnection.LineInstance, LINECALLSTATE_DISCONNECTED, LINEDISCONNECTMODE_NORMAL, 0)
-        QueueMessage(lphConsultCall, LINE_CALLSTATE, oConnection.LineInstance, LINECALLSTATE_IDLE, 0, 0)
+        QueueMessage(hNewCall, LINE_CALLSTATE, oConnection.LineInstance, LINECALLSTATE_DISCONNECTED, LINEDISCONNECTMODE_NORMAL, 0)
+        QueueMessage(hNewCall, LINE_CALLSTATE, oConnection.LineInstance, LINECALLSTATE_IDLE, 0, 0)
       End If
     End If
 
     Exit Sub
 ErrHandler:
-    HandleError("Tapi32.lineMakeCall2", Err)
+    HandleError("Tapi32.lineMakeCall_Async", Err)
     Resume Next
   End Sub
 
@@ -293,7 +293,7 @@ ErrHandler:
 
     ' dwCallbackInstance is actually the TSP handle of the device
     Dim oDeviceDef As dbPacket = GetDeviceFromDeviceIndex(dwDeviceID)
-    Dim lphNewLine As Integer
+    Dim hNewLine As Integer
     ' A bad device returns here, before any licence is counted.
     If oDeviceDef Is Nothing OrElse Not oDeviceDef.Valid Then Return LINEERR_BADDEVICEID
 
@@ -315,27 +315,27 @@ ErrHandler:
 
 
     If lpfnEventProc = 0 Then
-      lphNewLine = AddObject("Line", oDeviceDef, -1, dwDeviceID, dwCallbackInstance, Nothing)
+      hNewLine = AddObject("Line", oDeviceDef, -1, dwDeviceID, dwCallbackInstance, Nothing)
     Else
       Dim EventProc As Interfaces.LineEvent_Delegate64 = Marshal.GetDelegateForFunctionPointer(New IntPtr(lpfnEventProc), GetType(Interfaces.LineEvent_Delegate64))
-      lphNewLine = AddObject("Line", oDeviceDef, -1, dwDeviceID, dwCallbackInstance, EventProc)
+      hNewLine = AddObject("Line", oDeviceDef, -1, dwDeviceID, dwCallbackInstance, EventProc)
     End If
 
     ' AM watches only connections and does not ask for initial values. Other applications also
     ' watch the device state and receive the current values.
     If m_Special = specialAM Then
       ' Monitor names include the line handle, so each open line gets its own subscription.
-      m_Session.dbMonitor("CONNECTION", "UC-CONN-" & lphNewLine, New dbFilter("DeviceId", oDeviceDef.Id), Nothing, New dbFields("All,Call\All"), Nothing, "IGNORE", Nothing)
+      m_Session.dbMonitor("CONNECTION", "UC-CONN-" & hNewLine, New dbFilter("DeviceId", oDeviceDef.Id), Nothing, New dbFields("All,Call\All"), Nothing, "IGNORE", Nothing)
     Else
-      m_Session.dbMonitor("DEVICE", "UC-DEV-" & lphNewLine, New dbFilter("Id", oDeviceDef.Id), Nothing, New dbFields("State"), New dbOptions("InitialValues"), "IGNORE", Nothing)
-      m_Session.dbMonitor("CONNECTION", "UC-CONN-" & lphNewLine, New dbFilter("DeviceId", oDeviceDef.Id), Nothing, New dbFields("All,Call\All"), New dbOptions("InitialValues"), "IGNORE", Nothing)
+      m_Session.dbMonitor("DEVICE", "UC-DEV-" & hNewLine, New dbFilter("Id", oDeviceDef.Id), Nothing, New dbFields("State"), New dbOptions("InitialValues"), "IGNORE", Nothing)
+      m_Session.dbMonitor("CONNECTION", "UC-CONN-" & hNewLine, New dbFilter("DeviceId", oDeviceDef.Id), Nothing, New dbFields("All,Call\All"), New dbOptions("InitialValues"), "IGNORE", Nothing)
     End If
     ' A negative handle means AddObject did not create the line.
-    If lphNewLine < 0 Then Return TapiError.LINEERR_OPERATIONFAILED
+    If hNewLine < 0 Then Return TapiError.LINEERR_OPERATIONFAILED
     ' For TSP, dwCallbackInstance holds the device's TSP handle and is stored on the line.
-    If m_Special = specialTSP Then FetchObject(lphNewLine).TspHandle = dwCallbackInstance
+    If m_Special = specialTSP Then FetchObject(hNewLine).TspHandle = dwCallbackInstance
 
-    Marshal.WriteInt32(lphLine, lphNewLine)
+    Marshal.WriteInt32(lphLine, hNewLine)
     Return LINEERR_NONE
 
     Exit Function

@@ -139,9 +139,9 @@ ErrHandler:
                            ByVal iParam1 As Integer, ByVal iParam2 As Integer, ByVal iParam3 As Integer, ByVal iDelayMs As Integer)
         On Error GoTo ErrHandler
 
-        ' The array order must match the indexes read in QueueMessageDelay2. The call returns at
+        ' The array order must match the indexes read in QueueMessageDelay_Async. The call returns at
         ' once, so later messages sent directly can arrive before this one.
-        ThreadPool.QueueUserWorkItem(AddressOf Me.QueueMessageDelay2, New Object() {hDevice, iMessage, hInstance, iParam1, iParam2, iParam3, iDelayMs})
+        ThreadPool.QueueUserWorkItem(AddressOf Me.QueueMessageDelay_Async, New Object() {hDevice, iMessage, hInstance, iParam1, iParam2, iParam3, iDelayMs})
 
         Exit Sub
 
@@ -149,7 +149,7 @@ ErrHandler:
         HandleError("Tapi32.QueueMessageDelay", Err)
         Resume Next
     End Sub
-    Public Sub QueueMessageDelay2(ByVal state As Object)
+    Public Sub QueueMessageDelay_Async(ByVal state As Object)
         On Error GoTo ErrHandler
 
         Dim hDevice As Integer = state(0)
@@ -169,7 +169,7 @@ ErrHandler:
         Exit Sub
 
 ErrHandler:
-        HandleError("Tapi32.QueueMessageDelay2", Err)
+        HandleError("Tapi32.QueueMessageDelay_Async", Err)
         Resume Next
     End Sub
 

@@ -30,7 +30,7 @@ Partial Public Class Tapi32
             '----------------------------------------------------
             ' Process Event received from monitored node
             '----------------------------------------------------
-            Dim nID As Integer
+            Dim nStateMode As Integer
             TapiDef.DebugOutput(2, "Monitor " & sMonitorId & ": " & sEventName & ", " & xPacket.DebugOutput)
 
             ' Device events carry "UC-DEV" and connection events "UC-CONN". Any other prefix is
@@ -88,11 +88,10 @@ Partial Public Class Tapi32
                 cLine.oObject.Value("State") = VB.UCase(xPacket.Value("Values\State"))
             ElseIf VB.Left(sMonitorId, 7) = "UC-CONN" Then
 
-                Dim cConnection As TapiObject = Nothing
-                Dim cLine As TapiObject = FetchObject(xPacket.Value("Id").ToString)
+                Dim cConnection As TapiObject = FetchObject(xPacket.Value("Id").ToString)
                 Dim oValues As dbPacket = xPacket.SubPacket("Values", True)
-                Dim phInstance As Integer
-                Dim pLinInstance As Integer
+                Dim hCall As Integer
+                Dim iLineInstance As Integer
                 ' Monitor the client status including last state, redirecting tel info and caller/called contacts and all line events.
 
                 Dim nChangedEvents As Integer = TapiDef.LINECALLINFOSTATE_ALL
@@ -101,43 +100,43 @@ Partial Public Class Tapi32
                 ' removed here.
                 If sEventName = "REMOVE" Then
                     ' Indicate client side about disconnect and idle event and then remove tapiline to prevent further monitoring
-                    If Not cLine Is Nothing Then
-                        cLine.oObject.Value("State") = "COMPLETED"
+                    If Not cConnection Is Nothing Then
+                        cConnection.oObject.Value("State") = "COMPLETED"
 
                         If (m_Special = specialTSP) Then
                             ' Mid from position 9 skips "UC-CONN" and one separator character,
                             ' e.g. "UC-CONN:42" gives 42. CInt must succeed on the rest.
-                            Dim cDemi As TapiObject = FetchObject(CInt(VB.Mid(sMonitorId, 9)))
-                            SendTspConnMessage(cDemi, cLine, TapiDef.LINE_CALLSTATE, TapiDef.LINECALLSTATE_IDLE, 0, 0)
+                            Dim cLine As TapiObject = FetchObject(CInt(VB.Mid(sMonitorId, 9)))
+                            SendTspConnMessage(cLine, cConnection, TapiDef.LINE_CALLSTATE, TapiDef.LINECALLSTATE_IDLE, 0, 0)
                         ElseIf (m_Special = specialADP) Then
                             ' ADP gets DISCONNECTED before Idle. The constant is used directly
                             ' because TapiCallState maps DISCONNECTED to CONNECTED for ADP.
-                            QueueMessage(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, TapiDef.LINECALLSTATE_DISCONNECTED, TapiDef.LINEDISCONNECTMODE_NORMAL, 0)
-                            QueueMessage(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0)
+                            QueueMessage(cConnection.Handle, TapiDef.LINE_CALLSTATE, cConnection.LineInstance, TapiDef.LINECALLSTATE_DISCONNECTED, TapiDef.LINEDISCONNECTMODE_NORMAL, 0)
+                            QueueMessage(cConnection.Handle, TapiDef.LINE_CALLSTATE, cConnection.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0)
                         ElseIf (m_Special = specialOak) Then
                             ' Oak gets Idle 1500 ms later instead of at once.
-                            QueueMessageDelay(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0, 1500) ' IdleState with some delay, else Oak fails to detect closed sometimes
+                            QueueMessageDelay(cConnection.Handle, TapiDef.LINE_CALLSTATE, cConnection.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0, 1500) ' IdleState with some delay, else Oak fails to detect closed sometimes
                         Else
-                            QueueMessage(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0)
+                            QueueMessage(cConnection.Handle, TapiDef.LINE_CALLSTATE, cConnection.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0)
                         End If
                     End If
 
                 Else
-                    If Not cLine Is Nothing Then
+                    If Not cConnection Is Nothing Then
                         ' Without "AllCallInfoState", only changed fields are reported. For
                         ' example, if only the caller number and trunk differ, the mask is
                         ' CALLERID + TRUNK. Adding works like Or because each flag is added at
                         ' most once.
                         If (InStr(m_SpecialOptions, "AllCallInfoState", vbTextCompare) = 0) Then
-                            Dim ocLineVal As dbPacket = cLine.oObject
+                            Dim oOldValues As dbPacket = cConnection.oObject
                             nChangedEvents = 0
                             ' check if any of relevant monitored fields have changed
-                            If oValues.Value("Call\Reason") <> ocLineVal.Value("Call\Reason") Then nChangedEvents += TapiDef.LINECALLINFOSTATE_REASON
-                            If oValues.Value("Call\CallerContact\Tel") <> ocLineVal.Value("Call\CallerContact\Tel") Then nChangedEvents += TapiDef.LINECALLINFOSTATE_CALLERID
-                            If oValues.Value("Call\CalledContact\Tel") <> ocLineVal.Value("Call\CalledContact\Tel") Then nChangedEvents += TapiDef.LINECALLINFOSTATE_CALLEDID
-                            If oValues.Value("Direction") <> ocLineVal.Value("Direction") Then nChangedEvents += TapiDef.LINECALLINFOSTATE_ORIGIN
-                            If oValues.Value("RedirectingTel") <> ocLineVal.Value("RedirectingTel") Then nChangedEvents += TapiDef.LINECALLINFOSTATE_REDIRECTINGID
-                            If oValues.Value("Call\Trunk") <> ocLineVal.Value("Call\Trunk") Then nChangedEvents += TapiDef.LINECALLINFOSTATE_TRUNK
+                            If oValues.Value("Call\Reason") <> oOldValues.Value("Call\Reason") Then nChangedEvents += TapiDef.LINECALLINFOSTATE_REASON
+                            If oValues.Value("Call\CallerContact\Tel") <> oOldValues.Value("Call\CallerContact\Tel") Then nChangedEvents += TapiDef.LINECALLINFOSTATE_CALLERID
+                            If oValues.Value("Call\CalledContact\Tel") <> oOldValues.Value("Call\CalledContact\Tel") Then nChangedEvents += TapiDef.LINECALLINFOSTATE_CALLEDID
+                            If oValues.Value("Direction") <> oOldValues.Value("Direction") Then nChangedEvents += TapiDef.LINECALLINFOSTATE_ORIGIN
+                            If oValues.Value("RedirectingTel") <> oOldValues.Value("RedirectingTel") Then nChangedEvents += TapiDef.LINECALLINFOSTATE_REDIRECTINGID
+                            If oValues.Value("Call\Trunk") <> oOldValues.Value("Call\Trunk") Then nChangedEvents += TapiDef.LINECALLINFOSTATE_TRUNK
                         End If
                         ' "NoNewCallId" also contains "NewCallId", so it passes this test too. The
                         ' check below then blocks it.
@@ -147,25 +146,25 @@ Partial Public Class Tapi32
 
                                 ' A different CallId on a known connection is treated as a new
                                 ' call, unless the stored state is still CREATING.
-                                If (oValues.Value("CallId") <> cLine.oObject.Value("CallId")) Then
-                                    If cLine.oObject.Value("State") <> "CREATING" Then
+                                If (oValues.Value("CallId") <> cConnection.oObject.Value("CallId")) Then
+                                    If cConnection.oObject.Value("State") <> "CREATING" Then
                                         ' In TSP mode the same object is kept and only a CALLINFO
                                         ' update is sent.
                                         If (m_Special = specialTSP) Then
-                                            Dim cDemi As TapiObject = FetchObject(CInt(VB.Mid(sMonitorId, 9)))
-                                            If nChangedEvents Then SendTspConnMessage(cDemi, cLine, TapiDef.LINE_CALLINFO, nChangedEvents, 0, 0)
+                                            Dim cLine As TapiObject = FetchObject(CInt(VB.Mid(sMonitorId, 9)))
+                                            If nChangedEvents Then SendTspConnMessage(cLine, cConnection, TapiDef.LINE_CALLINFO, nChangedEvents, 0, 0)
                                         Else
-                                            cLine.oObject.Value("State") = "COMPLETED"
+                                            cConnection.oObject.Value("State") = "COMPLETED"
 
                                             If (m_Special = specialOak) Then
-                                                QueueMessageDelay(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0, 1500) ' IdleState with some delay, else Oak fails to detect closed sometimes
+                                                QueueMessageDelay(cConnection.Handle, TapiDef.LINE_CALLSTATE, cConnection.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0, 1500) ' IdleState with some delay, else Oak fails to detect closed sometimes
                                             Else
 
-                                                QueueMessage(cLine.Handle, TapiDef.LINE_CALLSTATE, cLine.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0)
+                                                QueueMessage(cConnection.Handle, TapiDef.LINE_CALLSTATE, cConnection.LineInstance, TapiDef.LINECALLSTATE_IDLE, 0, 0)
                                             End If
-                                            ' Clearing cLine makes bStateNew true at ExitSub, so
+                                            ' Clearing cConnection makes bStateNew true at ExitSub, so
                                             ' the new call's state is always announced.
-                                            cLine = Nothing
+                                            cConnection = Nothing
                                             GoTo InvokeNew
 
                                         End If
@@ -179,55 +178,55 @@ Partial Public Class Tapi32
 
                         ' Oak keeps _LastState across the packet replacement below.
                         If m_Special = specialOak Then
-                            If Not cLine.oObject Is Nothing Then
-                                oValues.Value("_LastState") = cLine.oObject.Value("_LastState")
+                            If Not cConnection.oObject Is Nothing Then
+                                oValues.Value("_LastState") = cConnection.oObject.Value("_LastState")
                             End If
 
                         End If
                         ' The next event is compared against this packet.
-                        cLine.oObject = oValues
-                        phInstance = cLine.Handle
-                        pLinInstance = cLine.LineInstance
+                        cConnection.oObject = oValues
+                        hCall = cConnection.Handle
+                        iLineInstance = cConnection.LineInstance
                         ' Known connections skip the new-call announcement and the CONNECTED
                         ' pre-states below.
                         GoTo ExitSub
                     Else
 ' Reached for an unknown connection or for a CallId change on a non-TSP line.
 InvokeNew:
-                        Dim cDemi = FetchObject(CInt(VB.Mid(sMonitorId, 9)))
-                        If cDemi Is Nothing Then GoTo ExitHandler
-                        pLinInstance = cDemi.LineInstance
+                        Dim cLine = FetchObject(CInt(VB.Mid(sMonitorId, 9)))
+                        If cLine Is Nothing Then GoTo ExitHandler
+                        iLineInstance = cLine.LineInstance
                         ' AddObject returns the call handle used for every message that follows.
-                        phInstance = AddObject("Connection", oValues, cDemi.Handle, cDemi.LineIndex, cDemi.LineInstance, Nothing)
-                        TapiDef.DebugOutput(2, ">>> AddObject: " & oValues.Id & ", " & cDemi.Handle & "," & cDemi.LineHandle & ", " & cDemi.LineHandle & " = " & phInstance)
+                        hCall = AddObject("Connection", oValues, cLine.Handle, cLine.LineIndex, cLine.LineInstance, Nothing)
+                        TapiDef.DebugOutput(2, ">>> AddObject: " & oValues.Id & ", " & cLine.Handle & "," & cLine.LineHandle & ", " & cLine.LineHandle & " = " & hCall)
 
 
                         If m_Special = specialTSP Then
-                            ' In TSP mode cLine is fetched again so the later TSP messages have a
+                            ' In TSP mode cConnection is fetched again so the later TSP messages have a
                             ' call object.
-                            cLine = FetchObject(oValues.Id)
+                            cConnection = FetchObject(oValues.Id)
 
-                            If Not cDemi.EventProc Is Nothing Then
+                            If Not cLine.EventProc Is Nothing Then
                                 ' A 4-byte buffer receives the TSP call handle written by
                                 ' EventProc. It is read before being freed.
                                 Dim p = Marshal.AllocHGlobal(4)
-                                cDemi.EventProc(cDemi.TspHandle, 0, 500, phInstance, p.ToInt64, 0)
-                                cLine.TspHandle = Marshal.ReadInt32(p) ' Get our created TSP call handle from the ptr sent to us
+                                cLine.EventProc(cLine.TspHandle, 0, 500, hCall, p.ToInt64, 0)
+                                cConnection.TspHandle = Marshal.ReadInt32(p) ' Get our created TSP call handle from the ptr sent to us
                                 Marshal.FreeHGlobal(p) '       free mem allocated
                             End If
                         Else
                             ' Message 23 announces the call as LINE_APPNEWCALL before any state
                             ' message.
-                            QueueMessage(cDemi.Handle, 23, pLinInstance, 0, phInstance, TapiDef.LINECALLPRIVILEGE_MONITOR Or TapiDef.LINECALLPRIVILEGE_OWNER) ' LINE_APPNEWCALL
+                            QueueMessage(cLine.Handle, 23, iLineInstance, 0, hCall, TapiDef.LINECALLPRIVILEGE_MONITOR Or TapiDef.LINECALLPRIVILEGE_OWNER) ' LINE_APPNEWCALL
                             Select Case (VB.UCase(oValues.Value("State")))
                                 Case "DIALING"
                                     ' Intermediate states are queued so the application sees a
                                     ' normal progression. For example, RINGBACK yields DIALTONE,
                                     ' DIALING, then RINGBACK at ExitSub.
-                                    QueueMessage(phInstance, TapiDef.LINE_CALLSTATE, pLinInstance, TapiCallState("DIALTONE"), nID, TapiDef.LINECALLPRIVILEGE_MONITOR Or TapiDef.LINECALLPRIVILEGE_OWNER)
+                                    QueueMessage(hCall, TapiDef.LINE_CALLSTATE, iLineInstance, TapiCallState("DIALTONE"), nStateMode, TapiDef.LINECALLPRIVILEGE_MONITOR Or TapiDef.LINECALLPRIVILEGE_OWNER)
                                 Case "RINGBACK"
-                                    QueueMessage(phInstance, TapiDef.LINE_CALLSTATE, pLinInstance, TapiCallState("DIALTONE"), nID, TapiDef.LINECALLPRIVILEGE_MONITOR Or TapiDef.LINECALLPRIVILEGE_OWNER)
-                                    QueueMessage(phInstance, TapiDef.LINE_CALLSTATE, pLinInstance, TapiCallState("DIALING"), nID, TapiDef.LINECALLPRIVILEGE_MONITOR Or TapiDef.LINECALLPRIVILEGE_OWNER)
+                                    QueueMessage(hCall, TapiDef.LINE_CALLSTATE, iLineInstance, TapiCallState("DIALTONE"), nStateMode, TapiDef.LINECALLPRIVILEGE_MONITOR Or TapiDef.LINECALLPRIVILEGE_OWNER)
+                                    QueueMessage(hCall, TapiDef.LINE_CALLSTATE, iLineInstance, TapiCallState("DIALING"), nStateMode, TapiDef.LINECALLPRIVILEGE_MONITOR Or TapiDef.LINECALLPRIVILEGE_OWNER)
                             End Select
                         End If
 
@@ -241,16 +240,16 @@ InvokeNew:
                             If (m_Special <> specialADP) Then
                                 If m_Special = specialAM AndAlso (oValues.Value("Direction") = "O") Then
                                     ' hack to get active movie to detect outgoing call always:
-                                    QueueMessage(phInstance, TapiDef.LINE_CALLSTATE, pLinInstance, TapiDef.LINECALLSTATE_RINGBACK, nID, TapiDef.LINECALLPRIVILEGE_MONITOR Or TapiDef.LINECALLPRIVILEGE_OWNER)
-                                    If nChangedEvents Then QueueMessage(phInstance, TapiDef.LINE_CALLINFO, pLinInstance, nChangedEvents, 0, 0) ' Execute Queued Reason, displayinfo and number updates, independent of new event
+                                    QueueMessage(hCall, TapiDef.LINE_CALLSTATE, iLineInstance, TapiDef.LINECALLSTATE_RINGBACK, nStateMode, TapiDef.LINECALLPRIVILEGE_MONITOR Or TapiDef.LINECALLPRIVILEGE_OWNER)
+                                    If nChangedEvents Then QueueMessage(hCall, TapiDef.LINE_CALLINFO, iLineInstance, nChangedEvents, 0, 0) ' Execute Queued Reason, displayinfo and number updates, independent of new event
                                 ElseIf (oValues.Value("Direction") = "I") Then
                                     If (m_Special = specialTSP) Then
-                                        Dim cDemi As TapiObject = FetchObject(CInt(VB.Mid(sMonitorId, 9)))
-                                        SendTspConnMessage(cDemi, cLine, TapiDef.LINE_CALLSTATE, TapiDef.LINECALLSTATE_OFFERING, nID, TapiDef.LINECALLPRIVILEGE_OWNER)
-                                        If nChangedEvents Then SendTspConnMessage(cDemi, cLine, TapiDef.LINE_CALLINFO, nChangedEvents, 0, 0)
+                                        Dim cLine As TapiObject = FetchObject(CInt(VB.Mid(sMonitorId, 9)))
+                                        SendTspConnMessage(cLine, cConnection, TapiDef.LINE_CALLSTATE, TapiDef.LINECALLSTATE_OFFERING, nStateMode, TapiDef.LINECALLPRIVILEGE_OWNER)
+                                        If nChangedEvents Then SendTspConnMessage(cLine, cConnection, TapiDef.LINE_CALLINFO, nChangedEvents, 0, 0)
                                     Else
-                                        QueueMessage(phInstance, TapiDef.LINE_CALLSTATE, pLinInstance, TapiDef.LINECALLSTATE_OFFERING, nID, TapiDef.LINECALLPRIVILEGE_MONITOR Or TapiDef.LINECALLPRIVILEGE_OWNER)
-                                        If nChangedEvents Then QueueMessage(phInstance, TapiDef.LINE_CALLINFO, pLinInstance, nChangedEvents, 0, 0) ' Execute Queued Reason, displayinfo and number updates, independent of new event
+                                        QueueMessage(hCall, TapiDef.LINE_CALLSTATE, iLineInstance, TapiDef.LINECALLSTATE_OFFERING, nStateMode, TapiDef.LINECALLPRIVILEGE_MONITOR Or TapiDef.LINECALLPRIVILEGE_OWNER)
+                                        If nChangedEvents Then QueueMessage(hCall, TapiDef.LINE_CALLINFO, iLineInstance, nChangedEvents, 0, 0) ' Execute Queued Reason, displayinfo and number updates, independent of new event
                                     End If
                                     End If
                             End If
@@ -258,9 +257,9 @@ InvokeNew:
                     End Select
 ExitSub:
                     ' When the stored LastState is missing, "y" stands in, so any real state
-                    ' counts as new. With cLine Nothing, the state is always new.
+                    ' counts as new. With cConnection Nothing, the state is always new.
                     Dim bStateNew As Boolean = True
-                    If Not cLine Is Nothing Then bStateNew = (cLine.LastState <> oValues.Value("State", "y"))
+                    If Not cConnection Is Nothing Then bStateNew = (cConnection.LastState <> oValues.Value("State", "y"))
 
 
 
@@ -289,30 +288,30 @@ ExitSub:
 
 
 
-                    ' nID stays 0 unless the state is CONNECTED or DISCONNECTED.
-                    If VB.UCase(oValues.Value("State")) = "CONNECTED" Then nID = 1
-                    If VB.UCase(oValues.Value("State")) = "DISCONNECTED" Then nID = 1
+                    ' nStateMode stays 0 unless the state is CONNECTED or DISCONNECTED.
+                    If VB.UCase(oValues.Value("State")) = "CONNECTED" Then nStateMode = 1
+                    If VB.UCase(oValues.Value("State")) = "DISCONNECTED" Then nStateMode = 1
 
                     If m_Special = specialTSP Then
-                        Dim cDemi As TapiObject = FetchObject(CInt(VB.Mid(sMonitorId, 9)))
-                        If cDemi Is Nothing Then GoTo ExitHandler
+                        Dim cLine As TapiObject = FetchObject(CInt(VB.Mid(sMonitorId, 9)))
+                        If cLine Is Nothing Then GoTo ExitHandler
 
                         If bStateNew Then
-                            SendTspConnMessage(cDemi, cLine, TapiDef.LINE_CALLSTATE, TapiCallState(oValues.Value("State")), nID, TapiDef.LINECALLPRIVILEGE_OWNER)
+                            SendTspConnMessage(cLine, cConnection, TapiDef.LINE_CALLSTATE, TapiCallState(oValues.Value("State")), nStateMode, TapiDef.LINECALLPRIVILEGE_OWNER)
                         End If
-                        If nChangedEvents Then SendTspConnMessage(cDemi, cLine, TapiDef.LINE_CALLINFO, nChangedEvents, 0, 0)
+                        If nChangedEvents Then SendTspConnMessage(cLine, cConnection, TapiDef.LINE_CALLINFO, nChangedEvents, 0, 0)
                     Else
                         If bStateNew Then
-                            QueueMessage(phInstance, TapiDef.LINE_CALLSTATE, pLinInstance, TapiCallState(oValues.Value("State")), nID, TapiDef.LINECALLPRIVILEGE_MONITOR Or TapiDef.LINECALLPRIVILEGE_OWNER)
+                            QueueMessage(hCall, TapiDef.LINE_CALLSTATE, iLineInstance, TapiCallState(oValues.Value("State")), nStateMode, TapiDef.LINECALLPRIVILEGE_MONITOR Or TapiDef.LINECALLPRIVILEGE_OWNER)
                         End If
 
-                        If nChangedEvents Then QueueMessage(phInstance, TapiDef.LINE_CALLINFO, pLinInstance, nChangedEvents, 0, 0) ' Execute Queued Reason, displayinfo and number updates, independent of new event
+                        If nChangedEvents Then QueueMessage(hCall, TapiDef.LINE_CALLINFO, iLineInstance, nChangedEvents, 0, 0) ' Execute Queued Reason, displayinfo and number updates, independent of new event
 
                     End If
 
-                    ' For new non-TSP calls cLine is Nothing here, so no LastState is recorded on
+                    ' For new non-TSP calls cConnection is Nothing here, so no LastState is recorded on
                     ' this pass.
-                    If Not cLine Is Nothing Then cLine.LastState = oValues.Value("State")
+                    If Not cConnection Is Nothing Then cConnection.LastState = oValues.Value("State")
                 End If
             End If
 

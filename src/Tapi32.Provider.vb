@@ -222,7 +222,7 @@ Handler:
         If (dwRequestId = -1) Then dwRequestId = GetNextRequestId()
 
         ' Completion runs on a pool thread, which lets this method return the request id at once.
-        Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(AddressOf lineSetupTransfer2), New Object() {dwRequestId, iNewHandle})
+        Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(AddressOf lineSetupTransfer_Async), New Object() {dwRequestId, iNewHandle})
 
         Return dwRequestId
 
@@ -231,7 +231,7 @@ Handler:
         Resume Next
     End Function
 
-    Public Sub lineSetupTransfer2(ByVal state As Object)
+    Public Sub lineSetupTransfer_Async(ByVal state As Object)
         On Error GoTo Handler
 
         Dim oObject As Tapi32.TapiObject
@@ -285,7 +285,7 @@ Handler:
         Exit Sub
 
 Handler:
-        HandleError("Tapi32.lineSetupTransfer2", Err)
+        HandleError("Tapi32.lineSetupTransfer_Async", Err)
         Resume Next
     End Sub
 
@@ -370,41 +370,41 @@ Handler:
         ' at 0, so only the too-small path can follow.
         If (lpTranslateOutput <> 0) Then iMemSize = Runtime.InteropServices.Marshal.ReadInt32(lpTranslateOutput)
 
-        Dim LINETRANSLATEOUTPUT As New LINETRANSLATEOUTPUT
-        LINETRANSLATEOUTPUT.mem = New Char(400) {}
+        Dim oTranslateOutput As New LINETRANSLATEOUTPUT
+        oTranslateOutput.mem = New Char(400) {}
 
         ' 40 is the fixed header size. String data is added only when the buffer is larger than
         ' the header. Offsets count from the start of the structure, hence the +40 on each.
         If (iMemSize > 40) Then
-            LINETRANSLATEOUTPUT.dwDialableStringOffset = AddNextData(bWide, LINETRANSLATEOUTPUT.mem, iMemUsed, iStringSize, lpszAddressIn, 999) + 40
-            LINETRANSLATEOUTPUT.dwDialableStringSize = iStringSize
+            oTranslateOutput.dwDialableStringOffset = AddNextData(bWide, oTranslateOutput.mem, iMemUsed, iStringSize, lpszAddressIn, 999) + 40
+            oTranslateOutput.dwDialableStringSize = iStringSize
             ' The dialable and displayable strings are both the unchanged input address.
-            LINETRANSLATEOUTPUT.dwDisplayableStringOffset = AddNextData(bWide, LINETRANSLATEOUTPUT.mem, iMemUsed, iStringSize, lpszAddressIn, 999) + 40
-            LINETRANSLATEOUTPUT.dwDisplayableStringSize = iStringSize
-            LINETRANSLATEOUTPUT.dwTranslateResults = 0
+            oTranslateOutput.dwDisplayableStringOffset = AddNextData(bWide, oTranslateOutput.mem, iMemUsed, iStringSize, lpszAddressIn, 999) + 40
+            oTranslateOutput.dwDisplayableStringSize = iStringSize
+            oTranslateOutput.dwTranslateResults = 0
         End If
 
         ' Needed and used are the same value. If the two strings take 20 bytes, both are 60.
-        LINETRANSLATEOUTPUT.dwUsedSize = 40 + iMemUsed
-        LINETRANSLATEOUTPUT.dwNeededSize = LINETRANSLATEOUTPUT.dwUsedSize
+        oTranslateOutput.dwUsedSize = 40 + iMemUsed
+        oTranslateOutput.dwNeededSize = oTranslateOutput.dwUsedSize
 
         DebugOutput(2, "lineTranslateAddress: {0}", lpszAddressIn)
 
-        If (LINETRANSLATEOUTPUT.dwUsedSize <= iMemSize) Then
-            LINETRANSLATEOUTPUT.dwTotalSize = iMemSize
+        If (oTranslateOutput.dwUsedSize <= iMemSize) Then
+            oTranslateOutput.dwTotalSize = iMemSize
 
-            Dim SrcPtr As IntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(Runtime.InteropServices.Marshal.SizeOf(LINETRANSLATEOUTPUT))
+            Dim SrcPtr As IntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(Runtime.InteropServices.Marshal.SizeOf(oTranslateOutput))
 
-            Runtime.InteropServices.Marshal.StructureToPtr(LINETRANSLATEOUTPUT, SrcPtr, False)
+            Runtime.InteropServices.Marshal.StructureToPtr(oTranslateOutput, SrcPtr, False)
             ' Only dwUsedSize bytes are copied, so the caller's buffer beyond that is left as it
             ' was.
-            CopyMemory(lpTranslateOutput, SrcPtr, LINETRANSLATEOUTPUT.dwUsedSize)
+            CopyMemory(lpTranslateOutput, SrcPtr, oTranslateOutput.dwUsedSize)
             Runtime.InteropServices.Marshal.FreeHGlobal(SrcPtr)
         Else
-            DebugOutput(1, "Structure too small: lineTranslateAddress - Given: {0}, Needed: {1}", iMemSize, LINETRANSLATEOUTPUT.dwUsedSize)
+            DebugOutput(1, "Structure too small: lineTranslateAddress - Given: {0}, Needed: {1}", iMemSize, oTranslateOutput.dwUsedSize)
             ' Offset 4 is dwNeededSize. It is reported 1000 bytes above the real need, so a retry
             ' with that size has room to spare. A need of 60 reports 1060.
-            Runtime.InteropServices.Marshal.WriteInt32(lpTranslateOutput + 4, LINETRANSLATEOUTPUT.dwUsedSize + 1000)
+            Runtime.InteropServices.Marshal.WriteInt32(lpTranslateOutput + 4, oTranslateOutput.dwUsedSize + 1000)
             Return LINEERR_STRUCTURETOOSMALL
         End If
 

@@ -13,16 +13,16 @@ Partial Public Class Tapi32
 
     Public Function tapiGetLocationInfo(ByVal bWide As Boolean, ByVal lpszCountryCode As Long, ByVal lpszCityCode As Long) As Integer
         On Error GoTo oops
-        Dim bIndex As Integer
+        Dim iIndex As Integer
         Dim sCountry As String
         Dim sArea As String
         Dim packet As dbPacket = Nothing, locInfo As dbPacket
         Dim locId As Integer
 
         With m_Entities
-            For bIndex = 0 To 0
+            For iIndex = 0 To 0
 
-                locInfo = .Item(bIndex)
+                locInfo = .Item(iIndex)
                 If locInfo IsNot Nothing Then
 
 
