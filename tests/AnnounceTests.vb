@@ -1,4 +1,4 @@
-''' <summary>Job 8: calls and their state and info changes are announced, per special mode where the
+''' <summary>Calls and their state and info changes are announced, per special mode where the
 ''' code branches.</summary>
 Public Class AnnounceTests
     Const IDLE = CallTests.IDLE, OFFERING = CallTests.OFFERING, CONNECTED = CallTests.CONNECTED, DISCONNECTED = CallTests.DISCONNECTED

@@ -1,4 +1,4 @@
-''' <summary>Jobs 11 to 16: hold, park, pick up, redirect, transfer and conference, digits,
+''' <summary>Hold, park, pick up, redirect, transfer and conference, digits,
 ''' forwarding, agent state and call data, each through Tapi32 against the stand-in server.</summary>
 Public Class CallFeatureTests
     Const IDLE = CallTests.IDLE, OFFERING = CallTests.OFFERING, DIALTONE = CallTests.DIALTONE, RINGBACK = CallTests.RINGBACK

@@ -1,4 +1,4 @@
-''' <summary>Jobs 7 to 10: make, announce, describe, answer and drop calls.</summary>
+''' <summary>Make, announce, describe, answer and drop calls.</summary>
 Public Class CallTests
     Public Const IDLE = 1, OFFERING = 2, DIALTONE = 8, DIALING = &H10, RINGBACK = &H20, BUSY = &H40, CONNECTED = &H100
     Public Const ONHOLD = &H400, CONFERENCED = &H800, ONHOLDPENDTRANSFER = &H2000, DISCONNECTED = &H4000

@@ -1,4 +1,4 @@
-''' <summary>Job 20: configure, with the built-in dialog or with the server's own tool.</summary>
+''' <summary>Configure, with the built-in dialog or with the server's own tool.</summary>
 Public Class ConfigTests
 
     ''' <summary>Opens lineConfigDialog; once the form shows, fill is called on it from its own loop.</summary>

@@ -1,4 +1,4 @@
-''' <summary>Jobs 2, 3 and 17: delivery by callback, event queue or hidden window, shutdown, and the
+''' <summary>Delivery by callback, event queue or hidden window, shutdown, and the
 ''' link to the server lost and found again.</summary>
 Public Class DeliveryTests
     Const LINEDEVSTATE = 8, INSERVICE = &H40, OUTOFSERVICE = &H80, REINIT = &H40000

@@ -1,4 +1,4 @@
-''' <summary>Job 4: describe the devices and the provider, with the too-small and bad-device answers.</summary>
+''' <summary>Describe the devices and the provider, with the too-small and bad-device answers.</summary>
 Public Class DescribeTests
 
     <Fact>

@@ -1,4 +1,4 @@
-''' <summary>Job 19: devices administered on the server, reported to the application.</summary>
+''' <summary>Devices administered on the server, reported to the application.</summary>
 Public Class DeviceTests
 
     <Fact>

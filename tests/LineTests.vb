@@ -1,4 +1,4 @@
-''' <summary>Jobs 5 and 6: open and close a line under the licence count, and the device's state.</summary>
+''' <summary>Open and close a line under the licence count, and the device's state.</summary>
 Public Class LineTests
 
     <Fact>

@@ -1,4 +1,4 @@
-''' <summary>Jobs 21 and 22: the phone side, the calls that only log, and the fixed unsupported answer.</summary>
+''' <summary>The phone side, the calls that only log, and the fixed unsupported answer.</summary>
 Public Class MiscTests
 
     <Fact>

@@ -1,4 +1,4 @@
-''' <summary>Jobs 1 and 2: start as a TAPI application, and shut down.</summary>
+''' <summary>Start as a TAPI application, and shut down.</summary>
 Public Class StartTests
 
     <Fact>

@@ -1,4 +1,4 @@
-''' <summary>Job 18: TAPI's service loads the library as a TSP; the host's part is played by
+''' <summary>TAPI's service loads the library as a TSP; the host's part is played by
 ''' delegates turned into function pointers.</summary>
 Public Class TspTests
     Const HPROVIDER = &H1234, TSP_LINE = 555, TSP_CALL = 777
